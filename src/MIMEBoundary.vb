@@ -480,8 +480,8 @@ Imports System.Web
 
     If InStr(sIn, "'") Then
 
-      sEncoding = GetListItem(sIn, "'", 1)
-      sEncText = GetListItem(sIn, "'", 3)
+      sEncoding = HeaderItem.GetListItem(sIn, "'", 1)
+      sEncText = HeaderItem.GetListItem(sIn, "'", 3)
 
     Else
 

@@ -99,7 +99,7 @@ Public Class MIMEBoundaryList
     End Function
 
     Public Function HasAttachments() As Boolean
-        For Each Item In Me
+        For Each Item As MIMEBoundary In Me
             If Item.IsAttachment(True, False) Then
                 Return True
             End If

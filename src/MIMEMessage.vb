@@ -627,7 +627,7 @@ Public Class MIMEMessage
             ' Generate Text 
             Dim arrTextData As Byte()
             Dim sText As String = ""
-            If (Not String.IsNullOrEmpty(sHTML)) Then sText = PriraTo.modStrings.StripTags(sHTML, True)
+            If (Not String.IsNullOrEmpty(sHTML)) Then sText = MIMEUtility.ConvertHTMLToText(sHTML, True)
 
             Try
                 arrTextData = Encoding.GetEncoding(sCharset).GetBytes(sText)
@@ -726,7 +726,7 @@ Public Class MIMEMessage
                 If (Not (oHTMLBoundary Is Nothing)) Then
                     ' SetBodyText may add a part here, so the lookup after it is what yields the
                     ' new text part.
-                    SetBodyText(PriraTo.modStrings.StripTags(oHTMLBoundary.BoundaryContent, True))
+                    SetBodyText(MIMEUtility.ConvertHTMLToText(oHTMLBoundary.GetContent("html"), True))
                 Else
                     SetBodyText("")
                 End If
@@ -735,7 +735,7 @@ Public Class MIMEMessage
 
             If (oHTMLBoundary Is Nothing) Then
                 If (Not (oTextBoundary Is Nothing)) Then
-                    SetBodyHTML(oTextBoundary.BoundaryContent)
+                    SetBodyHTML(oTextBoundary.GetContent("html"))
                 Else
                     SetBodyHTML("")
                 End If
