@@ -136,7 +136,7 @@ Public Class HeaderItem
                 ret = GetListItem(ret, vbCrLf, 1)
             End If
         End If
-        GetHeaderAttribute = ret
+        GetHeaderAttribute = ret.Trim()
     End Function
 
     ''' <summary>
@@ -248,15 +248,15 @@ Public Class HeaderItem
 
                 If Pos2 > Pos1 Then
                     'Now get the Language that this is encoded as
-                    Language = LCase(GetListItem(HeaderItems, "?", 2))
+                    Language = LCase(GetListItem(Mid(HeaderItems, Pos1), "?", 2))
                     ' When there are several encoded words, this ends up holding the charset of
                     ' the last one decoded.
                     sHeaderCharset = Language
                     'get the Encoding to apply
-                    Encoding = LCase(GetListItem(HeaderItems, "?", 3))
+                    Encoding = LCase(GetListItem(Mid(HeaderItems, Pos1), "?", 3))
                     'get the actual message and de-encode it
 
-                    HeaderText = GetListItem(HeaderItems, "?", 4)
+                    HeaderText = GetListItem(Mid(HeaderItems, Pos1), "?", 4)
 
                     ' This matches when the "?=" just found is the separator before the encoded
                     ' text, which happens when that text starts with "=". For example, in

@@ -99,7 +99,7 @@ Imports System.Web
   ''' <remarks></remarks>
   Public BoundaryIndex As Integer
 
-  Public UID As New Guid
+  Public UID As Guid = Guid.NewGuid()
   Public HeaderValues As New HeadersCollection
 
   Private _AttachmentExtension As String = ""
@@ -493,7 +493,7 @@ Imports System.Web
     sOutput = ""
     Try
       Dim oEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding(sEncoding)
-      sOutput = HttpUtility.UrlDecode(sEncText, oEncoding)
+      sOutput = HttpUtility.UrlDecode(sEncText.Replace("+", "%2B"), oEncoding)
     Catch ex As Exception
       ' An unknown or empty charset name makes GetEncoding throw, and the text is then returned
       ' still percent-encoded.
@@ -531,7 +531,7 @@ Imports System.Web
       Dim sPartAttrValue As String = ""
 
       'check for RFC2231 filenames 
-      sPartAttrValue = HttpUtility.UrlDecode(GetValueFromNamePairList(Attributes, sAttrName & "*"))
+      sPartAttrValue = GetValueFromNamePairList(Attributes, sAttrName & "*")
       If Not String.IsNullOrEmpty(sPartAttrValue) Then
         sAttrValue &= DecodeRFC2231FileName(sPartAttrValue)
       Else
@@ -539,7 +539,7 @@ Imports System.Web
         Do
           sPartAttrValue = GetValueFromNamePairList(Attributes, sAttrName & "*" & iIndex)
           If String.IsNullOrEmpty(sPartAttrValue) Then
-            sPartAttrValue = HttpUtility.UrlDecode(GetValueFromNamePairList(Attributes, sAttrName & "*" & iIndex & "*"))
+            sPartAttrValue = GetValueFromNamePairList(Attributes, sAttrName & "*" & iIndex & "*")
           End If
           If String.IsNullOrEmpty(sPartAttrValue) Then Exit Do
           sAttrValue &= DecodeRFC2231FileName(sPartAttrValue)
@@ -877,6 +877,8 @@ Imports System.Web
     Try
 
       If String.IsNullOrEmpty(ContentTransferEncoding) Then ContentTransferEncoding = ""
+      ' BinHex text usually comes with no transfer encoding, or 7bit.
+      If String.Equals(ContentType, "application/mac-binhex40", StringComparison.OrdinalIgnoreCase) Then Return System.Text.Encoding.UTF8.GetString(BinHexDecodeBoundary(BoundaryContent))
 
       Select Case ContentTransferEncoding.ToLowerInvariant
 
@@ -936,6 +938,7 @@ Imports System.Web
 
     Try
 
+      If String.Equals(ContentType, "application/mac-binhex40", StringComparison.OrdinalIgnoreCase) Then Return BinHexDecodeBoundary(BoundaryContent)
       Select Case ContentTransferEncoding.ToLowerInvariant
         Case "quoted-printable"
           If (Me.ContentType = "text/html") Then

@@ -224,8 +224,12 @@ Public Class MIMEBoundaryList
                                     Boundary.BoundaryIndex = LastBoundaryUID
                                 End If
 
-                                ' Plump the content into the boundary container
-                                Boundary.SetContentBySegment(Content, StartOfBoundaryPos, BoundaryEnd)
+                                ' Plump the content into the boundary container. The line break before
+                                ' the delimiter belongs to the delimiter (RFC 2046).
+                                Dim ContentEnd As Integer = BoundaryEnd
+                                If ContentEnd > StartOfBoundaryPos AndAlso Content(ContentEnd - 1) = vbLf Then ContentEnd -= 1
+                                If ContentEnd > StartOfBoundaryPos AndAlso Content(ContentEnd - 1) = vbCr Then ContentEnd -= 1
+                                Boundary.SetContentBySegment(Content, StartOfBoundaryPos, ContentEnd)
                                 '// There are no more boundaries, this finishes the last boundary.
                                 If Boundary.ContentType = "message/rfc822" AndAlso String.IsNullOrEmpty(Boundary.EncodedContentDispositionName) Then
 

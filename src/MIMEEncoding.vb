@@ -333,6 +333,7 @@ ErrorHandler:
                     Repeat = ArrayIn(index) * 4 + ArrayIn(index + 1) \ 16
                     If Repeat = 0 Then
                         NewArray(ArrayIndex) = 144
+                        RepeatChar = 144
                         ArrayIndex = ArrayIndex + 1
                     Else
                         For j = 1 To Repeat - 1
@@ -365,6 +366,7 @@ ErrorHandler:
                     Repeat = ((ArrayIn(index + 1) Or &H30) - &H30) * 16 + ArrayIn(index + 2) \ 4
                     If Repeat = 0 Then
                         NewArray(ArrayIndex) = 144
+                        RepeatChar = 144
                         ArrayIndex = ArrayIndex + 1
                     Else
                         For j = 1 To Repeat - 1
@@ -397,6 +399,7 @@ ErrorHandler:
                     Repeat = ((ArrayIn(index + 2) Or &H3C) - &H3C) * 64 + ArrayIn(index + 3)
                     If Repeat = 0 Then
                         NewArray(ArrayIndex) = 144
+                        RepeatChar = 144
                         ArrayIndex = ArrayIndex + 1
                     Else
                         For j = 1 To Repeat - 1
@@ -452,6 +455,7 @@ ErrorHandler:
                         Repeat = ArrayIn(index) * 4 + ArrayIn(index + 1) \ 16
                         If Repeat = 0 Then
                             ArrayOut(ArrayIndex) = 144
+                            RepeatChar = 144
                             ArrayIndex = ArrayIndex + 1
                         Else
                             For j = 1 To Repeat - 1
@@ -482,6 +486,7 @@ ErrorHandler:
                         Repeat = ((ArrayIn(index + 1) Or &H30) - &H30) * 16 + ArrayIn(index + 2) \ 4
                         If Repeat = 0 Then
                             ArrayOut(ArrayIndex) = 144
+                            RepeatChar = 144
                             ArrayIndex = ArrayIndex + 1
                         Else
                             For j = 1 To Repeat - 1
@@ -512,6 +517,7 @@ ErrorHandler:
                         Repeat = ((ArrayIn(index + 2) Or &H3C) - &H3C) * 64 + ArrayIn(index + 3)
                         If Repeat = 0 Then
                             ArrayOut(ArrayIndex) = 144
+                            RepeatChar = 144
                             ArrayIndex = ArrayIndex + 1
                         Else
                             For j = 1 To Repeat - 1
@@ -570,10 +576,10 @@ ErrorHandler:
             If byte4(2) = 96 Then byte4(2) = CByte(Asc(" "))
             If byte4(3) = 96 Then byte4(3) = CByte(Asc(" "))
 
-            byte3(0) = CByte(((byte4(0) - Asc(" ")) * 4) + ((byte4(1) - Asc(" ")) / 16))
+            byte3(0) = CByte(((byte4(0) - Asc(" ")) * 4) + ((byte4(1) - Asc(" ")) \ 16))
             ' byte4(1) Mod 16 equals (byte4(1) - 32) Mod 16 because 32 is a multiple of 16. The
             ' Mod 4 below relies on the same fact.
-            byte3(1) = CByte(((byte4(1) Mod 16) * 16) + ((byte4(2) - Asc(" ")) / 4))
+            byte3(1) = CByte(((byte4(1) Mod 16) * 16) + ((byte4(2) - Asc(" ")) \ 4))
             byte3(2) = CByte(((byte4(2) Mod 4) * 64) + (byte4(3) - Asc(" ")))
 
             If Not sb.Length + 3 <= numBytes Then

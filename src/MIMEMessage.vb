@@ -189,6 +189,12 @@ Public Class MIMEMessage
 
         ContentDisposition = String.Empty
         HeadersContent = String.Empty
+        ContentType = String.Empty
+        CharSet = String.Empty
+        ContentTypeName = String.Empty
+        ContentDispositionName = String.Empty
+        EncodedContentDispositionName = String.Empty
+        FromRecipient = Nothing
 
     End Sub
 
@@ -306,6 +312,7 @@ Public Class MIMEMessage
             ' Headers-only content has no body, so the whole text is the header block.
             If Me.HeadersOnly Then
                 HeadersContent = Content
+                iPosn = Content.Length
             Else
                 GetHeaderBlock(Content, iPosn)
             End If
@@ -332,6 +339,7 @@ Public Class MIMEMessage
         ' content, which Parse leaves untouched.
         _IsLoaded = True
 
+        HeadersOnly = False
         Content = MIMEContent
         Parse()
 
@@ -371,7 +379,7 @@ Public Class MIMEMessage
         _IsLoaded = False
 
         HeadersOnly = bHeadersOnly
-        MessagePath = InputFile.FullName
+        If Not (InputFile Is Nothing) Then MessagePath = InputFile.FullName
 
         '' HeadersOnly Specified Read Only Headers
         If HeadersOnly Then
@@ -441,7 +449,7 @@ Public Class MIMEMessage
                 _IsLoaded = False
             End Try
         Else
-            LastError = New Exception("Path Not Found:  " & InputFile.FullName)
+            LastError = New Exception("Path Not Found:  " & InputFile?.FullName)
             Content = ""
 
             Clear() ' Ensure MIMEMessage Is Reset
@@ -464,7 +472,7 @@ Public Class MIMEMessage
         End If
 
         If (oBoundary Is Nothing) And (bAllowConversionFromText) Then
-            If (String.IsNullOrEmpty(ContentType) OrElse (ContentType.ToLowerInvariant() = "text/plain")) Then
+            If (String.IsNullOrEmpty(ContentType) AndAlso BoundaryList.Count = 0) OrElse String.Equals(ContentType, "text/plain", StringComparison.OrdinalIgnoreCase) Then
                 oBoundary = Me
             Else
                 oBoundary = BoundaryList.GetBoundaryByContentType("text/plain", MIMEBoundaryList.MIMEBoundaryTypeFilter.ExcludeAttachments)
@@ -503,9 +511,9 @@ Public Class MIMEMessage
         Dim oBoundary As MIMEBoundary
         Dim sContentType As String = String.Empty
 
-        ' An empty content type is treated as text/plain.
+        ' An empty content type is treated as text/plain when the message has no parts.
         If String.IsNullOrEmpty(ContentType) Then
-            sContentType = "text/plain"
+            If BoundaryList.Count = 0 Then sContentType = "text/plain"
         Else
             sContentType = ContentType.ToLowerInvariant()
         End If
@@ -588,10 +596,8 @@ Public Class MIMEMessage
 
             If oHTMLBoundary Is Nothing Then
                 Dim oBoundary As MIMEBoundary = New MIMEBoundary("text/html", arrData, "quoted-printable", sCharset)
-                oBoundary.AttachmentExtension = Me.AttachmentExtension
-                ' Added straight to the list rather than through AddBoundary, so the message's own
-                ' body is never delegated here.
-                BoundaryList.Add(oBoundary)
+                ' AddBoundary first moves a single-part body into its own part.
+                AddBoundary(oBoundary)
             Else
                 oHTMLBoundary.SetDetails("text/html", arrData, "quoted-printable", sCharset)
             End If
@@ -688,9 +694,8 @@ Public Class MIMEMessage
 
             Dim sDate As String = oDate.ToString("r", Globalization.DateTimeFormatInfo.InvariantInfo)
             ' Format "r" prints the clock value as it stands and ends in "GMT", so the suffix is
-            ' swapped for the local offset: "zz" gives e.g. "+02" or "-05", and appending "00"
-            ' gives "+0200" or "-0500".
-            sDate = sDate.Replace("GMT", oDate.ToString("zz", Globalization.DateTimeFormatInfo.InvariantInfo) & "00")
+            ' swapped for the local offset: "zzz" gives e.g. "+05:30", written as "+0530".
+            sDate = sDate.Replace("GMT", oDate.ToString("zzz", Globalization.DateTimeFormatInfo.InvariantInfo).Replace(":", ""))
             SetHeaderValue("Date", sDate)
         End If
     End Sub
@@ -1087,6 +1092,7 @@ Public Class MIMEMessage
 
 
         If (UpdateHeadersOnly) Then
+            UpdateRecipients()
             SerialiseHeaders()
 
             Return HeadersContent & EndOfLineDelimiter & GetBoundaryBodySection()
@@ -1152,7 +1158,7 @@ Public Class MIMEMessage
                 End If
             Else
                 '' Preserve Format, Try And Output Message As Original Format, Without Sorting Boundaries
-                sSerialised = Serialise_Simple(Me) '' No Boundary, Trust Body 
+                sSerialised = Serialise_Simple(Me) & GetBoundaryBodySection() '' Headers, Then The Original Body
             End If
         End If
 
@@ -1160,8 +1166,8 @@ Public Class MIMEMessage
     End Function
 
     ''' <summary>
-    ''' The message body is moved into its own part only when the message is itself a single
-    ''' attachment part; otherwise the new attachment is simply added.
+    ''' A single-part message body is first moved into its own part, through AddBoundary, so the
+    ''' body and the new attachment are both written.
     ''' </summary>
     Public Function AddAttachment(ByRef arrData As Byte(), ByVal sFileName As String, Optional ByVal sDisplayName As String = Nothing, Optional ByVal sContentType As String = "application/octet-stream") As Boolean
         Dim bResult As Boolean = True
@@ -1175,7 +1181,7 @@ Public Class MIMEMessage
             End If
 
             ' Attachments are stored base64-encoded with no charset.
-            BoundaryList.Add(New MIMEBoundary(sContentType, arrData, "base64", Nothing, sFileName, sDisplayName))
+            AddBoundary(New MIMEBoundary(sContentType, arrData, "base64", Nothing, sFileName, sDisplayName))
         Catch ex As Exception
             bResult = False
         End Try
@@ -1185,6 +1191,7 @@ Public Class MIMEMessage
 
     Public Function AddPart(ByVal item As MIMEBoundary) As Boolean
         BoundaryList.Add(item)
+        Return True
     End Function
 
     Public Sub ClearParts()
@@ -1196,7 +1203,8 @@ Public Class MIMEMessage
 
         Dim sHeaderText, sHeaderHTML As String
         Dim sToRecips As String = ToRecipients.Serialise(",", False)
-        Dim sCCRecips As String = CCRecipients.Serialise(",", False)
+        Dim sCCRecips As String = ""
+        If Not (CCRecipients Is Nothing) Then sCCRecips = CCRecipients.Serialise(",", False)
         Dim sReceived As String = GetDateSent()
 
         ' The prefix and quoted body are read before the recipients and bodies are replaced, since
@@ -1206,16 +1214,18 @@ Public Class MIMEMessage
         sHeaderHTML = HTMLContent & "<br/>" & GetReplyPrefix("html", FromRecipient.DisplayName, FromRecipient.EMailAddress, sToRecips, sCCRecips, sReceived, Subject) & GetHTMLBody()
 
         ToRecipients.Clear()
-        CCRecipients.Clear()
-        BCCRecipients.Clear()
+        If Not (CCRecipients Is Nothing) Then CCRecipients.Clear()
+        If Not (BCCRecipients Is Nothing) Then BCCRecipients.Clear()
 
         ToRecipients.AppendAddresses(sToRecipients)
+        If CCRecipients Is Nothing Then CCRecipients = New MIMERecipients
         CCRecipients.AppendAddresses(sCCRecipients)
 
         SetBodyHTML(sHeaderHTML)
         SetBodyText(sHeaderText)
-        Me.Subject = Subject
+        If Not String.IsNullOrEmpty(sSubject) Then Me.Subject = sSubject
 
+        bResult = True
         Return bResult
     End Function
 
@@ -1304,6 +1314,7 @@ Public Class MIMEMessage
             '' Set Subject Field
         End If
 
+        Return True
     End Function
     Public Function AddRecipients(ByRef oRecipList As MIMERecipients, ByVal sRecips As String)
         Dim bResult As Object = False
@@ -1385,13 +1396,12 @@ Public Class MIMEMessage
 
         If CCRecipients Is Nothing Then CCRecipients = New MIMERecipients
         CCRecipients.AppendAddresses(sCCRecipients)
-        ' Assigning Subject to itself re-runs the setter, which rewrites the header as UTF-8 or
-        ' deletes it when empty.
-        Me.Subject = Me.Subject '' Add RE: If Required 
+        If Not String.IsNullOrEmpty(sSubject) Then Me.Subject = sSubject '' The Caller Adds RE: If Required
 
         SetBodyHTML(sHeaderHTML)
         SetBodyText(sHeaderText)
 
+        bResult = True
         Return bResult
     End Function
 
@@ -1402,12 +1412,14 @@ Public Class MIMEMessage
         If Not (CCRecipients Is Nothing) Then CCRecipients.Clear()
         If Not (BCCRecipients Is Nothing) Then BCCRecipients.Clear()
         ToRecipients.AppendAddresses(sToRecipients)
+        If CCRecipients Is Nothing Then CCRecipients = New MIMERecipients
         CCRecipients.AppendAddresses(sCCRecipients)
 
-        Subject = Subject '' Add RE: If Required 
-        SetBodyHTML(HTMLContent)
-        SetBodyText(TextContent)
+        If Not String.IsNullOrEmpty(sSubject) Then Subject = sSubject '' The Caller Adds RE: If Required
+        If Not (HTMLContent Is Nothing) Then SetBodyHTML(HTMLContent)
+        If Not (TextContent Is Nothing) Then SetBodyText(TextContent)
 
+        bResult = True
         Return bResult
     End Function
 

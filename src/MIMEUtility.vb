@@ -17,11 +17,10 @@ Imports HtmlAgilityPack
         Try
 
             Dim sTextBuffer As New System.Text.StringBuilder(sBuffer)
-            Dim is_previous_new_line As Boolean
             Dim doc As New HtmlDocument
             Dim objNodes As HtmlNodeCollection
-            is_previous_new_line = False
-            sTextBuffer.Replace(ControlChars.CrLf, "")
+            ' A line break in the source is white space; lines come from the elements below.
+            sTextBuffer.Replace(ControlChars.CrLf, " ")
 
             doc.LoadHtml(sTextBuffer.ToString)
 
@@ -37,15 +36,9 @@ Imports HtmlAgilityPack
                 '//Being that new lines in the body should intentionally be removed form email (not required even). The ultimate format
                 '//For the caller is to render this without \r\n, the result being readable only be the win32 mail client.  So
                 '//All new lines will be added with <br>. String.Replace is used once all newlines are removed.
+                '//Each block element starts a line.
                 For Each node As HtmlNode In objNodes
-                    If Not is_previous_new_line Then
-                        node.ParentNode.InsertBefore(doc.CreateTextNode(ControlChars.CrLf), node)
-
-                        is_previous_new_line = True
-                    Else
-                        is_previous_new_line = False
-                    End If
-
+                    node.ParentNode.InsertBefore(doc.CreateTextNode(ControlChars.CrLf), node)
                 Next
             End If
 
@@ -62,7 +55,7 @@ Imports HtmlAgilityPack
                 Next
             End If
             If bNoHTML Then
-                Return doc.DocumentNode.InnerText.Trim()
+                Return HtmlEntity.DeEntitize(doc.DocumentNode.InnerText).Trim()
             Else
                 Return doc.DocumentNode.InnerText.Trim().Replace(ControlChars.CrLf, "<br>")
             End If
@@ -122,12 +115,13 @@ Imports HtmlAgilityPack
                 oResponse.AddHeader("Content-Disposition", "attachment; filename=""" & AttachmentFileName & """")
             End If
         End If
+        Return True
     End Function
 
     Public Shared Function ConvertEncodingToUTF8(ByVal Content As String, ByVal oEncoding As System.Text.Encoding) As String
 
         If Not String.IsNullOrEmpty(Content) Then
-            Dim ansiX As Byte() = System.Text.Encoding.Default.GetBytes(Content)
+            Dim ansiX As Byte() = oEncoding.GetBytes(Content)
             Return System.Text.Encoding.UTF8.GetString(ansiX)
         End If
         Return ""
@@ -170,13 +164,18 @@ Imports HtmlAgilityPack
         Dim iStartOfSubject As Integer = 0
         Dim sSubject As String = ""
         '// Try and isolate the message header
+        '// A line break is put before the header so that a Subject on its first line is found too
         iEndOfHeader = sRFC822.IndexOf(ControlChars.CrLf & ControlChars.CrLf)
         If iEndOfHeader > 0 Then
-            sEndOfHeader = sRFC822.Substring(0, iEndOfHeader)
-            iStartOfSubject = sEndOfHeader.IndexOf(ControlChars.CrLf & "subject:", 0, 1, StringComparison.InvariantCultureIgnoreCase)
+            sEndOfHeader = ControlChars.CrLf & sRFC822.Substring(0, iEndOfHeader) & ControlChars.CrLf
         Else
             ' can't isolate header so just take whole buffer (shouldn't happen anyway)
-            iStartOfSubject = sRFC822.IndexOf(ControlChars.CrLf & "subject:", 0, 1, StringComparison.InvariantCultureIgnoreCase)
+            sEndOfHeader = ControlChars.CrLf & sRFC822 & ControlChars.CrLf
+        End If
+        iStartOfSubject = sEndOfHeader.IndexOf(ControlChars.CrLf & "subject:", StringComparison.InvariantCultureIgnoreCase)
+        If iStartOfSubject >= 0 Then
+            iStartOfSubject += 10
+            sSubject = sEndOfHeader.Substring(iStartOfSubject, sEndOfHeader.IndexOf(ControlChars.CrLf, iStartOfSubject) - iStartOfSubject).Trim()
         End If
 
         Return sSubject

@@ -124,7 +124,7 @@ Imports PriraTo
             Case RecipientAddressFormat.EmailAddressOnly
                 Return HTMLEncode(EMailAddress, False)
             Case RecipientAddressFormat.RawEmailAddress
-                Return TransferEncoding.DecodeMIMEHeader(DisplayName, sCharset, False, False)
+                Return EMailAddress
             Case RecipientAddressFormat.AliasAndAddress
                 If String.IsNullOrEmpty(EMailAddress) Then
                     If bDecode Then
@@ -134,7 +134,7 @@ Imports PriraTo
                     End If
                 Else
 
-                    If DisplayName.Length > 0 Then
+                    If Not String.IsNullOrEmpty(DisplayName) Then
                         If bDecode Then
 
                             Return """" & HTMLEncode(ReformatAddress(TransferEncoding.DecodeMIMEHeader(DisplayName, sCharset, False, False)), False) & """ &lt;" & HTMLEncode(EMailAddress, False) & "&gt;"
@@ -163,8 +163,7 @@ Imports PriraTo
             If Not String.IsNullOrEmpty(DisplayName) Then
                 sResult = TransferEncoding.EncodeMIMEHeader(DisplayName, "utf-8", False, True)
                 If Not sResult.StartsWith("=?utf-8?Q?") AndAlso (Not DisplayName.StartsWith("""") And Not DisplayName.EndsWith("""") And DisplayName.Contains(" ") Or DisplayName.Contains("@")) Then
-                    DisplayName = """" & DisplayName & """"
-                    sResult = DisplayName
+                    sResult = """" & DisplayName & """"
                 End If
             End If
         Else
@@ -288,7 +287,7 @@ Notsplitchar:
         '//Change it unless you have removed webmail from the product.
         AddressList = Trim(AddressList)
         'Resolve the address list
-        Dim strFormattedAddresses As String = Replace(AddressList, vbTab, ",")
+        Dim strFormattedAddresses As String = Replace(Replace(AddressList, vbCrLf & vbTab, " "), vbTab, ",")
         strFormattedAddresses = Replace(strFormattedAddresses, "<", "&lt;")
         strFormattedAddresses = Replace(strFormattedAddresses, ">", "&gt;")
 
@@ -300,7 +299,7 @@ Notsplitchar:
     Public Shared Function FormatAddressListAsNormal(ByVal AddressList As String) As String
         AddressList = Trim(AddressList)
         'Resolve the address list
-        Dim strFormattedAddresses As String = Replace(AddressList, vbTab, ",")
+        Dim strFormattedAddresses As String = Replace(Replace(AddressList, vbCrLf & vbTab, " "), vbTab, ",")
         strFormattedAddresses = Replace(strFormattedAddresses, "&lt;", "<")
         strFormattedAddresses = Replace(strFormattedAddresses, "&gt;", ">")
         'Return the formatted address
