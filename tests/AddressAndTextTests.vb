@@ -52,6 +52,7 @@ Public Class AddressAndTextTests
         Assert.Equal(8, sNormal.Split(","c).Length)
         Assert.DoesNotContain(",,", sNormal.Replace(" ", ""))
         Assert.DoesNotContain(vbCrLf, sNormal)
+        Assert.Equal(sNormal.Replace("<", "&lt;").Replace(">", "&gt;"), MIMERecipients.FormatAddressListAsHTML(sSerialised))
         Assert.Equal("a &lt;a@b&gt;,c", MIMERecipients.FormatAddressListAsHTML("a <a@b>" & vbTab & "c"))
         Assert.Equal("a <a@b>,c", MIMERecipients.FormatAddressListAsNormal("a &lt;a@b&gt;" & vbTab & "c"))
     End Sub
@@ -69,7 +70,8 @@ Public Class AddressAndTextTests
         Assert.Equal("Subject: " & String.Join(" ", Enumerable.Repeat("word", 30)), sFolded.Replace(vbCrLf, ""))
 
         Dim sCharset As String = ""
-        Assert.Equal("Re: Why? café", New HeaderItem().DecodeMIMEHeader("Re: Why? =?utf-8?Q?caf=C3=A9?=", sCharset))
+        Assert.Equal("Re: Why? café", New HeaderItem().DecodeMIMEHeader("Re: Why? =?iso-8859-1?Q?caf=E9?=", sCharset))
+        Assert.Equal("iso-8859-1", sCharset)
         Assert.Equal("Café and naïve", New HeaderItem().DecodeMIMEHeader("=?iso-8859-1?B?Q2Fm6Q==?= and =?utf-8?Q?na=C3=AFve?=", sCharset))
         Assert.Equal("utf-8", sCharset)
         Assert.Equal("plain text", New HeaderItem().DecodeMIMEHeader("plain text", sCharset))
@@ -96,6 +98,7 @@ Public Class AddressAndTextTests
         Assert.Equal("summer.gif", oPart.GetMultipartAttribute(MIMEBoundary.GetHeaderAttributeList("image/gif; name*0=""sum""; name*1=""mer.gif"""), "name"))
         Assert.Equal("café.bin", oPart.GetMultipartAttribute(MIMEBoundary.GetHeaderAttributeList("x; filename*=iso-8859-1''caf%E9.bin"), "filename"))
         Assert.Equal("Bob's C++ notes.txt", oPart.GetMultipartAttribute(MIMEBoundary.GetHeaderAttributeList("x; filename*=utf-8''Bob%27s%20C++%20notes.txt"), "filename"))
+        Assert.Equal("Bob's notes.txt", oPart.GetMultipartAttribute(MIMEBoundary.GetHeaderAttributeList("x; filename*0*=utf-8''Bob%27s%20; filename*1*=notes.txt"), "filename"))
         Assert.Equal("résumé.txt", oPart.GetMultipartAttribute(MIMEBoundary.GetHeaderAttributeList("x; name=""=?utf-8?Q?r=C3=A9sum=C3=A9.txt?="""), "name"))
     End Sub
 

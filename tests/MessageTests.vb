@@ -49,6 +49,10 @@ Public Class MessageTests
         Dim oTextOnly As MIMEMessage = Loaded("Subject: T", "Content-Transfer-Encoding: 7bit", "", "a < b", "c")
         Assert.Equal("a &lt; b<br/>c", oTextOnly.GetHTMLBody())
         Assert.Equal("", oTextOnly.GetHTMLBody(False))
+
+        Dim oComposed As New MIMEMessage()
+        oComposed.SetBodyText("Only text")
+        Assert.Equal("Only text", oComposed.GetHTMLBody())
     End Sub
 
     <Fact>
@@ -71,6 +75,8 @@ Public Class MessageTests
             Assert.True(oHeaders.Load(New DirectoryInfo(sPath), True, True, 1024))
             Assert.Equal("carol@z.com", oHeaders.ToRecipients.Items.Single().EMailAddress)
             Assert.Equal("", oHeaders.GetTextBody())
+            oHeaders.Load(File.ReadAllText(sPath))
+            Assert.Equal("Line one" & vbCrLf & "Line two", oHeaders.GetTextBody())
 
             oMessage.Close()
             Assert.False(oMessage.IsLoaded())

@@ -35,6 +35,7 @@ Public Class PartTests
         Dim oParts As MIMEBoundaryList = oMessage.BoundaryList
         Assert.Equal(Text.Encoding.ASCII.GetBytes("Hello"), oParts(1).DecodeContent())
         Assert.Equal(HelloAndRun, oParts(2).DecodeContent())
+        Assert.StartsWith("Hello", oParts(2).DecodeContentAsString())
         Assert.Equal(Text.Encoding.ASCII.GetBytes("x=y"), oParts(3).DecodeContentToUTF8())
         Assert.Equal("Hi", oParts(4).DecodeContentAsString())
         Assert.Equal("See files.", oMessage.GetTextBody())
@@ -55,9 +56,13 @@ Public Class PartTests
         Assert.Equal(New Byte() {&H41, &H63, &HA9, 255, 255, 255}, MIMEEncoding.UUDecodeStringToArray("06.I____", 6))
 
         Assert.Equal(HelloAndRun, MIMEEncoding.DecodeBinHexStringToArray(BinHexHello, BinHexHello.Length))
-        ' "A", a literal 0x90, then a run of two more: 41 90 00 90 03.
-        Const BinHexRunOfLiteral As String = """@%ZG(Kd!&4&@&4dG(Kd!*!&""!#3""N'3!*!$!*!%"
-        Assert.Equal(New Byte() {65, 144, 144, 144}, MIMEEncoding.DecodeBinHexStringToArray(BinHexRunOfLiteral, BinHexRunOfLiteral.Length))
+        ' Three 0x90 bytes (90 00 90 03) after none, one and two other bytes, so that the run
+        ' falls in each of the three places of a 4-character group.
+        For Each sRun As String() In {({"", """@%ZG(Kd!&4&@&4dG(Kd!*!&!`#3""T!!N!-!N!3"}),
+                                      ({"A", """@%ZG(Kd!&4&@&4dG(Kd!*!&""!#3""N'3!*!$!*!%"}),
+                                      ({"AB", """@%ZG(Kd!&4&@&4dG(Kd!*!&""3#3""N&#N!#3!`#3""!"})}
+            Assert.Equal(Text.Encoding.ASCII.GetBytes(sRun(0)).Concat({144, 144, 144}), MIMEEncoding.DecodeBinHexStringToArray(sRun(1), sRun(1).Length))
+        Next
         ' DecodeBinHexString does not expand runs, so it is given text written without them.
         Const BinHexNoRuns As String = """Q&L,R4iG!""849K8G(4iG!!!!!!!!`!!!!!!!%KT)3!!!!!"
         Assert.Equal("Hi!", oEncoding.DecodeBinHexString(BinHexNoRuns, BinHexNoRuns.Length))
