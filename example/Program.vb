@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Loads a message, prints what it holds, then builds a reply to it and prints the reply.
 ''' Usage: Example.exe [path of an .eml file]; the sample.eml beside it by default.

@@ -1,5 +1,3 @@
-Imports System.Web
-
 ''' <summary>
 ''' Addresses, headers and the text helpers.
 ''' </summary>

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Parsing, reading, composing, serialising, replying to and forwarding whole messages.
 ''' </summary>

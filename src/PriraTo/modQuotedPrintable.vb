@@ -1,5 +1,3 @@
-Imports System.Text
-
 Namespace Global.PriraTo
 
     ''' <summary>
@@ -39,7 +37,7 @@ Namespace Global.PriraTo
                 If AscW(chInput) < 128 Then
                     oOutput.Add(CByte(AscW(chInput)))
                 Else
-                    oOutput.AddRange(Encoding.Default.GetBytes(chInput))
+                    oOutput.AddRange(System.Text.Encoding.Default.GetBytes(chInput))
                 End If
                 iPos += 1
             Loop
@@ -53,7 +51,7 @@ Namespace Global.PriraTo
         ''' the end becomes =20 or =09.
         ''' </summary>
         Public Function QuotedPrintableEncode(ByVal arrData As Byte(), ByVal EncodeCRLF As Boolean) As String
-            Dim sOutput As New StringBuilder
+            Dim sOutput As New System.Text.StringBuilder
             If arrData Is Nothing Then Return ""
 
             For iIndex As Integer = 0 To arrData.Length - 1
@@ -87,7 +85,7 @@ Namespace Global.PriraTo
             If String.IsNullOrEmpty(sBody) Then Return sBody
             If iMaxLineLength <= 0 Then iMaxLineLength = 76
 
-            Dim sOutput As New StringBuilder(sBody.Length + sBody.Length \ iMaxLineLength * 3)
+            Dim sOutput As New System.Text.StringBuilder(sBody.Length + sBody.Length \ iMaxLineLength * 3)
             Dim iLineLength As Integer = 0
             Dim iPos As Integer = 0
             Do While iPos < sBody.Length

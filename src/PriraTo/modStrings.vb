@@ -1,5 +1,3 @@
-Imports System.Text
-
 Namespace Global.PriraTo
 
     ''' <summary>
@@ -10,14 +8,14 @@ Namespace Global.PriraTo
 
         ''' <summary>
         ''' Bytes in the named charset to a String; an unknown or empty name falls back to
-        ''' Encoding.Default.
+        ''' System.Text.Encoding.Default.
         ''' </summary>
         Public Function LocalizeStringToUTFString(ByVal sCharset As String, ByVal arrData As Byte()) As String
-            Dim oEncoding As Encoding
+            Dim oEncoding As System.Text.Encoding
             Try
-                oEncoding = Encoding.GetEncoding(sCharset)
+                oEncoding = System.Text.Encoding.GetEncoding(sCharset)
             Catch ex As Exception
-                oEncoding = Encoding.Default
+                oEncoding = System.Text.Encoding.Default
             End Try
             Return oEncoding.GetString(arrData)
         End Function
@@ -55,7 +53,7 @@ Namespace Global.PriraTo
         ''' </summary>
         Public Function IsMultibyteCharset(ByVal sCharset As String) As Boolean
             Try
-                Return Not Encoding.GetEncoding(sCharset).IsSingleByte
+                Return Not System.Text.Encoding.GetEncoding(sCharset).IsSingleByte
             Catch ex As Exception
                 Return False
             End Try
