@@ -1158,7 +1158,8 @@ Public Class MIMEMessage
                 End If
             Else
                 '' Preserve Format, Try And Output Message As Original Format, Without Sorting Boundaries
-                sSerialised = Serialise_Simple(Me) & GetBoundaryBodySection() '' Headers, Then The Original Body
+                sSerialised = Serialise_Simple(Me) '' Headers, Then The Original Body When One Was Loaded
+                If Not String.IsNullOrEmpty(Content) Then sSerialised &= GetBoundaryBodySection()
             End If
         End If
 
