@@ -242,6 +242,10 @@ Public Class MessageTests
         Assert.Equal("Café at noon?", oCopy.GetHTMLBody())
         Assert.Equal({"a.bin"}, AttachmentNames(oCopy))
 
+        Dim oHTML As MIMEMessage = Loaded("Subject: H", "Content-Type: text/html; charset=utf-8", "Content-Transfer-Encoding: quoted-printable", "", "<p>Caf=C3=A9</p>")
+        oHTML.AddAttachment(New Byte() {1, 2}, "a.bin")
+        Assert.Equal("Café", Reloaded(oHTML).GetTextBody(False))
+
         Dim oBoth As MIMEMessage = PlainMessage()
         oBoth.SetBodyText("Tea at two?", True)
         oCopy = Reloaded(oBoth)
