@@ -29,7 +29,7 @@ Public Class HeadersCollection
     ''' </summary>
     Public Function SetValue(ByVal sHeaderName As String, ByVal sValue As String, Optional ByVal bAllowAdds As Boolean = True, Optional ByVal HeaderEncoding As HeaderItem.EncodingType = HeaderItem.EncodingType.None, Optional ByVal sCharset As String = "utf-8") As Boolean
         If HeaderEncoding = HeaderItem.EncodingType.HeaderMIME Then
-            sValue = New MIMEEncoding().EncodeMIMEHeader(sValue, If(sCharset, ""))
+            sValue = PriraTo.TransferEncoding.EncodeMIMEHeader(sValue, sCharset)
         End If
 
         For Each oHeader As HeaderItem In Me

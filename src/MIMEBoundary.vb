@@ -913,11 +913,7 @@ Imports System.Web
 
           'not a supported encoding, just output the message without translating it
 
-          If ContentType.ToLowerInvariant = "application/mac-binhex40" Then
-            DecodeContentAsString = System.Text.Encoding.UTF8.GetString(BinHexDecodeBoundary(BoundaryContent))
-          Else
-            DecodeContentAsString = BoundaryContent
-          End If
+          DecodeContentAsString = BoundaryContent
 
 
           Return DecodeContentAsString
@@ -956,9 +952,6 @@ Imports System.Web
           Return UUDecodeBoundary(BoundaryContent)
         Case Else
           'not a supported encoding, just output the message without translating it
-          If ContentType.ToLowerInvariant = "application/mac-binhex40" Then
-            Return BinHexDecodeBoundary(BoundaryContent)
-          End If
           Return System.Text.Encoding.UTF8.GetBytes(BoundaryContent)
       End Select
 
