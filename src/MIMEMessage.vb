@@ -325,9 +325,10 @@ Public Class MIMEMessage
             If Me.ContentType.ToLowerInvariant().Contains("multipart/") Then
                 BoundaryList.Parse(Content, iPosn, Me)
             Else
-                ' Mid is 1-based while iPosn is 0-based. A leading CRLF, the blank line after the
-                ' headers, is skipped so the body starts on its first line.
-                If Mid(Content, iPosn + 1, 2) = vbCrLf Then iPosn = iPosn + 2
+                ' Mid is 1-based while iPosn is 0-based. A leading line break (CRLF or LF, as
+                ' GetHeaderBlock found it), the blank line after the headers, is skipped so the body
+                ' starts on its first line.
+                If Mid(Content, iPosn + 1, EndOfLineDelimiter.Length) = EndOfLineDelimiter Then iPosn = iPosn + EndOfLineDelimiter.Length
                 SetContentBySegment(Content, iPosn + 1, -1)
             End If
 
@@ -1095,7 +1096,8 @@ Public Class MIMEMessage
             UpdateRecipients()
             SerialiseHeaders()
 
-            Return HeadersContent & EndOfLineDelimiter & GetBoundaryBodySection()
+            ' SerialiseHeaders ends every line in CRLF, so the blank line after it is a CRLF too.
+            Return HeadersContent & vbCrLf & GetBoundaryBodySection()
         End If
 
         '' We Need to Serialise Based on Number of Boundaries

@@ -90,6 +90,26 @@ Public Class MessageTests
     End Sub
 
     <Fact>
+    Public Sub J4_Files_LFLineEndsKeepTheBodyAfterLoadAndHeadersOnlySave()
+        Dim sPath As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".eml")
+        Try
+            File.WriteAllText(sPath, String.Join(vbLf, "From: a@a.org", "Subject: lf", "", "Line one", "Line two"))
+            Dim oMessage As New MIMEMessage()
+            Assert.True(oMessage.Load(New DirectoryInfo(sPath), False, False))
+            Assert.Equal("Line one" & vbLf & "Line two", oMessage.GetTextBody())
+
+            oMessage.Subject = "new"
+            Assert.True(oMessage.Save(New DirectoryInfo(sPath), True))
+            Dim oSaved As New MIMEMessage()
+            Assert.True(oSaved.Load(New DirectoryInfo(sPath), False, False))
+            Assert.Equal("new", oSaved.Subject)
+            Assert.Equal("Line one" & vbLf & "Line two", oSaved.GetTextBody())
+        Finally
+            File.Delete(sPath)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J5_Compose_BuildsAMessageThatLoadsBack()
         Dim oMessage As New MIMEMessage("Café menu", "Bob Smith <bob@x.com>", "alice@y.com, ""Doe, J"" <j@z.com>", "Soup" & vbCrLf & "Bread", "<p>Soup</p>")
         Assert.Equal("Soup" & vbCrLf & "Bread", oMessage.GetTextBody())
