@@ -117,7 +117,11 @@ Public Class HeaderItem
         Dim search As String
         Dim endstr As String
         ' Tries label="value" first, then label=value ended by ";", then label=value to the end of
-        ' the header. For example, 'text/html; charset="utf-8"' gives utf-8.
+        ' the header. For example, 'text/html; charset="utf-8"' gives utf-8. The label must open the
+        ' header or follow ";" or white space, so "name" is not found inside "filename".
+        Dim oLabel As RegularExpressions.Match = RegularExpressions.Regex.Match(HeaderValue & "", "(?:^|[;\s])(" & RegularExpressions.Regex.Escape(HeaderLabel) & "=)", RegularExpressions.RegexOptions.IgnoreCase)
+        If Not oLabel.Success Then Return ""
+        HeaderValue = HeaderValue.Substring(oLabel.Groups(1).Index)
         search = HeaderLabel & "=" & """"
         endstr = """"
         ret = GetSubString(HeaderValue, search, endstr)
@@ -240,8 +244,13 @@ Public Class HeaderItem
                 ' Caps the loop at 100 encoded words so that malformed input cannot loop without
                 ' end.
                 If Counter > NumTimes Then
-                    DecodeMIMEHeader = headerOut & Mid(HeaderItems, 1)
+                    headerOut &= HeaderItems
                     Exit Do
+                End If
+                ' White space between two encoded words is not part of the text (RFC 2047).
+                If Counter > 1 AndAlso Left(HeaderItems, Pos1 - 1).Trim() = "" Then
+                    HeaderItems = Mid(HeaderItems, Pos1)
+                    Pos1 = 1
                 End If
                 'Find the next occurance
                 Pos2 = InStr(Pos1, HeaderItems, "?=")
@@ -293,7 +302,8 @@ Public Class HeaderItem
                             sMiddle = modStrings.LocalizeStringToUTFString(Language, newHeaderText)
                         End If
 
-                        ' Text before the encoded word is copied as is, undecoded.
+                        ' Text before the encoded word is copied as is, undecoded, unless it is only
+                        ' the white space after another encoded word, dropped above.
                         headerOut &= Left(HeaderItems, Pos1 - 1) & sMiddle
                         bMIME = True
                     ElseIf UCase(Encoding) = "B" Then
@@ -310,9 +320,9 @@ Public Class HeaderItem
                         End If
 
                         If Not IsNothing(newHeaderText) Then
-                            ' GetEncoding throws on an unknown charset name. The catch below then
-                            ' ends decoding, and headerOut keeps only the words decoded so far.
-                            HeaderText = Text.Encoding.GetEncoding(Language).GetString(newHeaderText)
+                            ' An unknown charset name falls back to the system default, as in the
+                            ' Q branch.
+                            HeaderText = modStrings.LocalizeStringToUTFString(Language, newHeaderText)
                         End If
 
                         headerOut &= Left(HeaderItems, Pos1 - 1) & HeaderText

@@ -294,8 +294,8 @@ Imports System.Web
   ''' <remarks></remarks>
   Public Sub SetContentBySegment(ByRef Content As String, ByVal StartPos As Integer, Optional ByVal EndPos As Integer = -1)
 
-    ' An EndPos of zero or less, including the default -1, copies to the end with Mid, whose start
-    ' is 1-based. An EndPos at or before StartPos gives an empty body.
+    ' StartPos is 0-based either way. An EndPos of zero or less, including the default -1, copies
+    ' to the end. An EndPos at or before StartPos gives an empty body.
     If EndPos > 0 Then
       Dim iLen As Integer = EndPos - StartPos
       If iLen > 0 Then
@@ -304,7 +304,7 @@ Imports System.Web
         BoundaryContent = ""
       End If
     Else
-      BoundaryContent = Mid(Content, StartPos)
+      BoundaryContent = Mid(Content, StartPos + 1)
     End If
 
   End Sub
@@ -445,7 +445,7 @@ Imports System.Web
             sUnbroken = ""
           End If
         Else
-          sUnbroken = sAttr
+          ' The segment is still open; the next piece is joined to it above.
         End If
 
       Catch ex As Exception
@@ -536,13 +536,21 @@ Imports System.Web
         sAttrValue &= DecodeRFC2231FileName(sPartAttrValue)
       Else
         iIndex = 0
+        Dim sCharset As String = "US-ASCII"
         Do
+          Dim bEncoded As Boolean = False
           sPartAttrValue = GetValueFromNamePairList(Attributes, sAttrName & "*" & iIndex)
           If String.IsNullOrEmpty(sPartAttrValue) Then
             sPartAttrValue = GetValueFromNamePairList(Attributes, sAttrName & "*" & iIndex & "*")
+            bEncoded = True
           End If
           If String.IsNullOrEmpty(sPartAttrValue) Then Exit Do
-          sAttrValue &= DecodeRFC2231FileName(sPartAttrValue)
+          ' Only an encoded part (name*N*) is percent-decoded, in the charset that the first part names.
+          If iIndex = 0 AndAlso bEncoded AndAlso InStr(sPartAttrValue, "'") > 0 Then
+            sCharset = HeaderItem.GetListItem(sPartAttrValue, "'", 1)
+            sPartAttrValue = HeaderItem.GetListItem(sPartAttrValue, "'", 3)
+          End If
+          sAttrValue &= If(bEncoded, DecodeRFC2231FileName(sCharset & "''" & sPartAttrValue), sPartAttrValue)
           iIndex += 1
           ' This caps RFC 2231 continuations at indices 0 to 100, so at most 101 parts are joined.
           If iIndex > 100 Then Exit Do
@@ -567,7 +575,7 @@ Imports System.Web
 
     Dim sOutput As String = ""
 
-    sOutput = sText.Replace("<", "&lt;")
+    sOutput = sText.Replace("&", "&amp;").Replace("<", "&lt;")
     sOutput = sOutput.Replace(">", "&gt;")
 
     If EncodeLineBreaks Then
@@ -763,6 +771,11 @@ Imports System.Web
       Case "7bit"
         Me.ContentTransferEncoding = "7bit"
         Me.BoundaryContent = System.Text.Encoding.ASCII.GetString(Data)
+      Case "8bit", "binary"
+        ' Kept as the bytes read through the system default encoding, as DecodeContent and Save
+        ' turn them back.
+        Me.ContentTransferEncoding = TransferEncoding
+        Me.BoundaryContent = System.Text.Encoding.Default.GetString(Data)
       Case Else
         ' Unrecognised encodings are stored as 7bit ASCII text, and bytes above 127 decode to '?'.
         Me.ContentTransferEncoding = "7bit"
@@ -849,7 +862,7 @@ Imports System.Web
         If Left(sLine, 1) = ":" Then
           sHexData &= Mid(sLine, 2)
         ElseIf Right(Trim(sLine), 1) = ":" Then
-          sHexData &= Left(sLine, sLine.Length - 1)
+          sHexData &= Left(Trim(sLine), Trim(sLine).Length - 1)
         Else
           sHexData &= sLine
         End If
@@ -946,7 +959,7 @@ Imports System.Web
           Return TransferEncoding.ConvertFromBase64String(BoundaryContent)
         Case "7bit", ""
           Return System.Text.Encoding.Default.GetBytes(BoundaryContent)
-        Case "8bit"
+        Case "8bit", "binary"
           Return System.Text.Encoding.Default.GetBytes(BoundaryContent)
         Case "x-uuencode", "x-uue", "uuencode" 'not a supported type under MIME rfc
           Return UUDecodeBoundary(BoundaryContent)

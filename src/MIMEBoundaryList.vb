@@ -121,15 +121,15 @@ Public Class MIMEBoundaryList
             Dim ParentBoundaryEof As String = ""
             If Not String.IsNullOrEmpty(ParentBoundary.BoundaryId) Then
                 ParentBoundaryEof = "--" & ParentBoundary.BoundaryId
-                ' Find the parent's delimiter, then move past the CRLF that ends its line. A
-                ' missing delimiter gives -1, and a match at index 0 stays 0; both skip all
-                ' parsing below.
+                ' Find the parent's delimiter, then move past the line break (CRLF or LF) that
+                ' ends its line. A missing delimiter gives -1, and a match at index 0 stays 0;
+                ' both skip all parsing below.
                 StartOfBoundaryPos = Content.IndexOf(ParentBoundaryEof, StartOfBoundaryPos)
                 If (StartOfBoundaryPos > 0) Then
                     ' В некоторых боундари после imf (ParentBoundaryEof) может идти CRLF подчистим его.
-                    Dim CRLFPos As Integer = Content.IndexOf(vbCrLf, StartOfBoundaryPos)
-                    If CRLFPos > 0 Then
-                        StartOfBoundaryPos = FindAndSkipOver(Content, vbCrLf, CRLFPos)
+                    Dim LFPos As Integer = Content.IndexOf(vbLf, StartOfBoundaryPos)
+                    If LFPos > 0 Then
+                        StartOfBoundaryPos = FindAndSkipOver(Content, vbLf, LFPos)
                     End If
                 End If
 
@@ -261,16 +261,17 @@ Public Class MIMEBoundaryList
                             BoundaryEnd += ParentBoundaryBoundaryEof.Length
 
                             ' Two dashes right after the delimiter mark the closing one, and any
-                            ' text after it is left unread. Otherwise white space is skipped up to
-                            ' the next part's headers.
+                            ' text after it is left unread. Otherwise the next part starts on the
+                            ' line after the delimiter.
                             If BoundaryEnd <= Content.Length - 2 Then
                                 If Content.Substring(BoundaryEnd, 2) = "--" Then
                                     StartOfBoundaryPos = BoundaryEnd + 2 ' the rest of the message, if there is any rubbish at the bottom of the content
                                     bLastElementReached = True
                                 Else
-                                    '// Skip white space (such as a new line between the parent boundary and the next child boundary)
+                                    '// Skip the rest of the delimiter line only, so a blank line after it still marks a part with no headers
                                     StartOfBoundaryPos = BoundaryEnd
-                                    StartOfBoundaryPos = SkipHeaderWhiteSpaceEx(Content, StartOfBoundaryPos)
+                                    StartOfBoundaryPos = Content.IndexOf(vbLf, StartOfBoundaryPos) + 1
+                                    If StartOfBoundaryPos = 0 Then StartOfBoundaryPos = Content.Length
                                 End If
                             Else
                                 '// Must be the last boundary in the hierarchy

@@ -19,7 +19,8 @@ Public Class MIMEEncoding
     ''' <summary>
     ''' Decodes in three passes: the length-prefixed name, a fixed 20-byte block holding the data
     ''' length, then the data. Count carries across passes which of the three byte slots in the
-    ''' current 4-character group comes next. Returns an empty string when any step raises.
+    ''' current 4-character group comes next. Characters not in the table are skipped. Returns an
+    ''' empty string when any step raises.
     ''' </summary>
     Public Function DecodeBinHexString(InString As String, Bytes As Integer) As String
         Dim ArrayIn() As Byte
@@ -49,7 +50,11 @@ Public Class MIMEEncoding
         ReDim ArrayOut(Len(InString))
         For index = 1 To Len(InString)
             tmp = InStr(1, BINHEX_table, Mid(InString, index, 1), vbBinaryCompare)
-            ArrayIn(index - 1) = tmp - 1
+            ' Characters outside the table, such as line breaks, are skipped.
+            If tmp > 0 Then
+                ArrayIn(Ptr) = tmp - 1
+                Ptr = Ptr + 1
+            End If
         Next
         index = 0
         ' The first decoded byte gives the name length, and pass one fills that many bytes after

@@ -329,7 +329,7 @@ Public Class MIMEMessage
                 ' GetHeaderBlock found it), the blank line after the headers, is skipped so the body
                 ' starts on its first line.
                 If Mid(Content, iPosn + 1, EndOfLineDelimiter.Length) = EndOfLineDelimiter Then iPosn = iPosn + EndOfLineDelimiter.Length
-                SetContentBySegment(Content, iPosn + 1, -1)
+                SetContentBySegment(Content, iPosn, -1)
             End If
 
         End If
@@ -1205,7 +1205,8 @@ Public Class MIMEMessage
         Dim bResult As Boolean
 
         Dim sHeaderText, sHeaderHTML As String
-        Dim sToRecips As String = ToRecipients.Serialise(",", False)
+        Dim sToRecips As String = ""
+        If Not (ToRecipients Is Nothing) Then sToRecips = ToRecipients.Serialise(",", False)
         Dim sCCRecips As String = ""
         If Not (CCRecipients Is Nothing) Then sCCRecips = CCRecipients.Serialise(",", False)
         Dim sReceived As String = GetDateSent()
@@ -1216,10 +1217,11 @@ Public Class MIMEMessage
 
         sHeaderHTML = HTMLContent & "<br/>" & GetReplyPrefix("html", FromRecipient.DisplayName, FromRecipient.EMailAddress, sToRecips, sCCRecips, sReceived, Subject) & GetHTMLBody()
 
-        ToRecipients.Clear()
+        If Not (ToRecipients Is Nothing) Then ToRecipients.Clear()
         If Not (CCRecipients Is Nothing) Then CCRecipients.Clear()
         If Not (BCCRecipients Is Nothing) Then BCCRecipients.Clear()
 
+        If ToRecipients Is Nothing Then ToRecipients = New MIMERecipients
         ToRecipients.AppendAddresses(sToRecipients)
         If CCRecipients Is Nothing Then CCRecipients = New MIMERecipients
         CCRecipients.AppendAddresses(sCCRecipients)
@@ -1390,11 +1392,12 @@ Public Class MIMEMessage
 
         '' Clear Existing Boundaries 
         BoundaryList.Clear()
-        ToRecipients.Clear()
+        If Not (ToRecipients Is Nothing) Then ToRecipients.Clear()
         If Not (CCRecipients Is Nothing) Then CCRecipients.Clear()
 
         If Not (BCCRecipients Is Nothing) Then BCCRecipients.Clear()
 
+        If ToRecipients Is Nothing Then ToRecipients = New MIMERecipients
         ToRecipients.AppendAddresses(sToRecipients)
 
         If CCRecipients Is Nothing Then CCRecipients = New MIMERecipients
@@ -1411,9 +1414,10 @@ Public Class MIMEMessage
     Public Function Reply(ByVal sToRecipients As String, ByVal sCCRecipients As String, ByVal sSubject As String, Optional ByVal TextContent As String = Nothing, Optional ByVal HTMLContent As String = Nothing) As Boolean
         Dim bResult As Boolean
 
-        ToRecipients.Clear()
+        If Not (ToRecipients Is Nothing) Then ToRecipients.Clear()
         If Not (CCRecipients Is Nothing) Then CCRecipients.Clear()
         If Not (BCCRecipients Is Nothing) Then BCCRecipients.Clear()
+        If ToRecipients Is Nothing Then ToRecipients = New MIMERecipients
         ToRecipients.AppendAddresses(sToRecipients)
         If CCRecipients Is Nothing Then CCRecipients = New MIMERecipients
         CCRecipients.AppendAddresses(sCCRecipients)

@@ -162,7 +162,7 @@ Imports PriraTo
         If bEncode Then
             If Not String.IsNullOrEmpty(DisplayName) Then
                 sResult = TransferEncoding.EncodeMIMEHeader(DisplayName, "utf-8", False, True)
-                If Not sResult.StartsWith("=?utf-8?Q?") AndAlso (Not DisplayName.StartsWith("""") And Not DisplayName.EndsWith("""") And DisplayName.Contains(" ") Or DisplayName.Contains("@")) Then
+                If Not sResult.StartsWith("=?utf-8?Q?") AndAlso (Not DisplayName.StartsWith("""") And Not DisplayName.EndsWith("""") And (DisplayName.Contains(" ") Or DisplayName.Contains("@"))) Then
                     sResult = """" & DisplayName & """"
                 End If
             End If
@@ -189,7 +189,7 @@ End Class
         Dim oList As HeaderItemValueList
         Dim oRecipient As Recipient
 
-        oList = New HeaderItemValueList(80, ", ")
+        oList = New HeaderItemValueList(80, sDelimiter & " ")
         For Each oRecipient In Data
             oList.AppendTo(oRecipient.Serialise(bEncode))
         Next
@@ -315,6 +315,7 @@ Notsplitchar:
         '// Parse the address list
         aAddresses = ParseAddressList(sAddresses)
         For Each sAddress In aAddresses
+            If MaxRecipients > 0 AndAlso Data.Count >= MaxRecipients Then Exit For
             sAddress = Trim(sAddress)
             If Not String.IsNullOrEmpty(sAddress) Then
                 AddRecipient(sAddress)

@@ -20,6 +20,7 @@ Public Class AddressAndTextTests
         Assert.Equal("jm@x.de", oEncoded.Render(Recipient.RecipientAddressFormat.RawEmailAddress))
         Assert.Equal("Jörg", oEncoded.Render(Recipient.RecipientAddressFormat.CalculatedAliasOnly, True))
         Assert.Equal("=?utf-8?Q?J=C3=B6rg_=C3=9C?= <u@x.de>", New Recipient("u@x.de", "Jörg Ü").Serialise(True))
+        Assert.Equal("""Bob @ Home"" <b@x.com>", New Recipient("b@x.com", """Bob @ Home""").Serialise(True))
 
         Dim oNoName As New Recipient("bob@x.com", Nothing)
         Assert.Equal("&lt;bob@x.com&gt;", oNoName.Render())
@@ -73,6 +74,8 @@ Public Class AddressAndTextTests
         Assert.Equal("Café and naïve", New HeaderItem().DecodeMIMEHeader("=?iso-8859-1?B?Q2Fm6Q==?= and =?utf-8?Q?na=C3=AFve?=", sCharset))
         Assert.Equal("utf-8", sCharset)
         Assert.Equal("plain text", New HeaderItem().DecodeMIMEHeader("plain text", sCharset))
+        Assert.Equal("café au lait, hot", New HeaderItem().DecodeMIMEHeader("=?utf-8?Q?caf=C3=A9?= =?utf-8?Q?_au_lait?=, hot", sCharset))
+        Assert.Equal("Hi there", New HeaderItem().DecodeMIMEHeader("=?x-unknown?B?SGk=?= there", sCharset))
     End Sub
 
     <Fact>

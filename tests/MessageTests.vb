@@ -25,6 +25,12 @@ Public Class MessageTests
         Assert.Equal({"text/plain", "text/html", "image/gif"}, oMessage.BoundaryList.Select(Function(oPart) oPart.ContentType))
         Assert.Equal("plain", oMessage.BoundaryList(0).BoundaryContent)
         Assert.Equal(sSource, oMessage.GetSourceMIME())
+
+        ' Delimiter lines ending in a bare LF, with a CRLF further on in an attached text file.
+        oMessage.Load(Join({"Subject: LF", "Content-Type: multipart/mixed; boundary=""B""", "", "--B", "Content-Type: text/plain", "", "Hello",
+                            "--B", "Content-Type: text/plain; name=""f.txt""", "", "one" & vbCrLf & "two", "--B--", ""}, vbLf))
+        Assert.Equal("Hello", oMessage.GetTextBody())
+        Assert.Equal("one" & vbCrLf & "two", oMessage.BoundaryList(1).BoundaryContent)
     End Sub
 
     <Fact>
@@ -242,7 +248,7 @@ Public Class MessageTests
     End Sub
 
     <Fact>
-    Public Sub ReplyAndForward_MessageWithoutCcOrBodies_DoNotThrow()
+    Public Sub ReplyAndForward_MessageWithoutToCcOrBodies_DoNotThrow()
         Dim oSmartForward As MIMEMessage = PlainMessage()
         Assert.True(oSmartForward.SmartForward("dan@q.com", "erin@q.com", "FW: Lunch"))
         Assert.Equal("erin@q.com", oSmartForward.CCRecipients.Items.Single().EMailAddress)
@@ -251,6 +257,12 @@ Public Class MessageTests
         Assert.True(oReply.Reply("alice@x.com", "carol@z.com", "RE: Lunch"))
         Assert.Equal("carol@z.com", oReply.CCRecipients.Items.Single().EMailAddress)
         Assert.Equal("Café at noon?", oReply.GetTextBody())
+
+        For Each oAnswer As Func(Of MIMEMessage, Boolean) In {Function(oNoTo) oNoTo.Reply("a@x.com", "", "RE: N"), Function(oNoTo) oNoTo.SmartReply("a@x.com", "", "RE: N"), Function(oNoTo) oNoTo.SmartForward("a@x.com", "", "FW: N")}
+            Dim oNoTo As MIMEMessage = Loaded("From: a@x.com", "Bcc: b@y.com", "Subject: N", "", "text")
+            Assert.True(oAnswer(oNoTo))
+            Assert.Equal("a@x.com", oNoTo.ToRecipients.Items.Single().EMailAddress)
+        Next
     End Sub
 
     <Fact>

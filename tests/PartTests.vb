@@ -66,6 +66,7 @@ Public Class PartTests
         ' DecodeBinHexString does not expand runs, so it is given text written without them.
         Const BinHexNoRuns As String = """Q&L,R4iG!""849K8G(4iG!!!!!!!!`!!!!!!!%KT)3!!!!!"
         Assert.Equal("Hi!", oEncoding.DecodeBinHexString(BinHexNoRuns, BinHexNoRuns.Length))
+        Assert.Equal("Hi!", oEncoding.DecodeBinHexString(BinHexNoRuns.Insert(20, vbCrLf), BinHexNoRuns.Length + 2))
     End Sub
 
     Private Const Nested As String = "Subject: N" & vbCrLf & "Content-Type: multipart/mixed; boundary=""M""" & vbCrLf & vbCrLf &
@@ -116,6 +117,10 @@ Public Class PartTests
         Assert.Equal("", oText.GetDisplayName())
         Assert.Equal("Grüße", oText.GetContent("text"))
         Assert.Equal(15, oText.GetSize())
+
+        Dim o8Bit As New MIMEBoundary("text/plain", Text.Encoding.UTF8.GetBytes("Grüße"), "8bit", "utf-8")
+        Assert.Equal("8bit", o8Bit.ContentTransferEncoding)
+        Assert.Equal(Text.Encoding.UTF8.GetBytes("Grüße"), o8Bit.DecodeContent())
     End Sub
 
     <Fact>
