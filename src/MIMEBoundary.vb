@@ -429,11 +429,12 @@ Imports System.Web
             arrNameValues(0) = arrNameValues(0).Trim
             If arrNameValues.Length > 1 Then
               arrNameValues(1) = arrNameValues(1).Trim
-              ' Only one pair of surrounding quotes is removed: "ab" becomes ab.
+              ' Only one pair of surrounding quotes is removed: "ab" becomes ab. Spaces inside the
+              ' quotes are kept.
               If bStripQuotes AndAlso (arrNameValues(1).StartsWith(cQuote) And arrNameValues(1).EndsWith(cQuote)) Then
                 arrNameValues(1) = Mid(arrNameValues(1), 2, arrNameValues(1).Length - 2)
               End If
-              Attributes.Add(New HeaderItem(arrNameValues(0), arrNameValues(1).Trim))
+              Attributes.Add(New HeaderItem(arrNameValues(0), arrNameValues(1)))
             Else
               Attributes.Add(New HeaderItem(arrNameValues(0), ""))
             End If

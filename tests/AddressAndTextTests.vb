@@ -100,6 +100,7 @@ Public Class AddressAndTextTests
         Assert.Equal("café.bin", oPart.GetMultipartAttribute(MIMEBoundary.GetHeaderAttributeList("x; filename*=iso-8859-1''caf%E9.bin"), "filename"))
         Assert.Equal("Bob's C++ notes.txt", oPart.GetMultipartAttribute(MIMEBoundary.GetHeaderAttributeList("x; filename*=utf-8''Bob%27s%20C++%20notes.txt"), "filename"))
         Assert.Equal("Bob's notes.txt", oPart.GetMultipartAttribute(MIMEBoundary.GetHeaderAttributeList("x; filename*0*=utf-8''Bob%27s%20; filename*1*=notes.txt"), "filename"))
+        Assert.Equal("Bob's notes.txt", oPart.GetMultipartAttribute(MIMEBoundary.GetHeaderAttributeList("x; name*0=""Bob's ""; name*1=""notes.txt"""), "name"))
         Assert.Equal("résumé.txt", oPart.GetMultipartAttribute(MIMEBoundary.GetHeaderAttributeList("x; name=""=?utf-8?Q?r=C3=A9sum=C3=A9.txt?="""), "name"))
     End Sub
 
