@@ -270,8 +270,8 @@ Public Class MIMEBoundaryList
                                 Else
                                     '// Skip the rest of the delimiter line only, so a blank line after it still marks a part with no headers
                                     StartOfBoundaryPos = BoundaryEnd
-                                    StartOfBoundaryPos = Content.IndexOf(vbLf, StartOfBoundaryPos) + 1
-                                    If StartOfBoundaryPos = 0 Then StartOfBoundaryPos = Content.Length
+                                    StartOfBoundaryPos = FindAndSkipOver(Content, vbLf, StartOfBoundaryPos)
+                                    If StartOfBoundaryPos < 0 Then StartOfBoundaryPos = Content.Length
                                 End If
                             Else
                                 '// Must be the last boundary in the hierarchy
