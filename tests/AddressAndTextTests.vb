@@ -4,7 +4,7 @@
 Public Class AddressAndTextTests
 
     <Fact>
-    Public Sub J9_Recipient_ResolvesRendersAndSerialises()
+    Public Sub Recipient_ResolvesRendersAndSerialises()
         Dim oRecipient As New Recipient("""Smith, Bob"" <bob@x.com>")
         Assert.Equal("Smith, Bob", oRecipient.DisplayName)
         Assert.Equal("bob@x.com", oRecipient.EMailAddress)
@@ -33,7 +33,7 @@ Public Class AddressAndTextTests
     End Sub
 
     <Fact>
-    Public Sub J9_MIMERecipients_ParsesQuotedCommasWrapsAndFormatsLists()
+    Public Sub MIMERecipients_ParsesQuotedCommasWrapsAndFormatsLists()
         Dim oList As New MIMERecipients("""Doe, J"" <j@z.com>; a@b.com, c@d.com")
         Assert.Equal({"j@z.com", "a@b.com", "c@d.com"}, oList.Items.Select(Function(oRecipient) oRecipient.EMailAddress))
         Assert.Equal("""Doe, J"" &lt;j@z.com&gt;, &lt;a@b.com&gt;", oList.Render(, 2))
@@ -57,7 +57,7 @@ Public Class AddressAndTextTests
     End Sub
 
     <Fact>
-    Public Sub J10_HeaderItem_ReadsFoldsAndDecodesHeaders()
+    Public Sub HeaderItem_ReadsFoldsAndDecodesHeaders()
         Assert.Equal("x", HeaderItem.GetSubString("a[x]b", "[", "]"))
         Assert.Equal("b", HeaderItem.GetListItem("a,b,c", ",", 2))
         Assert.Equal("", HeaderItem.GetListItem("a,b,c", ",", 4))
@@ -79,7 +79,7 @@ Public Class AddressAndTextTests
     End Sub
 
     <Fact>
-    Public Sub J10_PartHeaders_SetGetDeleteAndAttributeLists()
+    Public Sub PartHeaders_SetGetDeleteAndAttributeLists()
         Dim oPart As New MIMEBoundary()
         Assert.True(oPart.SetHeaderValue("Subject", "Grüße", True, HeaderItem.EncodingType.HeaderMIME))
         Assert.Equal("=?utf-8?Q?Gr=C3=BC=C3=9Fe?=", oPart.GetHeaderValue("subject"))
@@ -105,7 +105,7 @@ Public Class AddressAndTextTests
     End Sub
 
     <Fact>
-    Public Sub J12_SetContentFileName_AddsTheDownloadHeaderForTheBrowser()
+    Public Sub SetContentFileName_AddsTheDownloadHeaderForTheBrowser()
         Dim oRequest As New HttpRequest("a.aspx", "http://localhost/a.aspx", "")
         Dim oResponse As New HttpResponse(New IO.StringWriter())
         Dim oCapabilities As New HttpBrowserCapabilities()
@@ -125,7 +125,7 @@ Public Class AddressAndTextTests
     End Sub
 
     <Fact>
-    Public Sub J13_ConvertHTMLToText_OneLinePerBlockWithEntitiesDecoded()
+    Public Sub ConvertHTMLToText_OneLinePerBlockWithEntitiesDecoded()
         Dim sHTML As String = "<html><head><style>p {}</style></head><body><ul><li>one</li><li>two</li><li>three</li></ul>" &
             "<p>Fish &amp; Chips&nbsp;&pound;5 that" & vbCrLf & "was</p>line<br>break<div>a</div><div>b</div><div>c</div><div>d</div></body></html>"
         Assert.Equal(Join({"one", "two", "three", "Fish & Chips" & ChrW(160) & "£5 that was", "line", "break", "a", "b", "c", "d"}, vbCrLf),
@@ -134,7 +134,7 @@ Public Class AddressAndTextTests
     End Sub
 
     <Fact>
-    Public Sub J13_TextHelpers()
+    Public Sub TextHelpers()
         Assert.Equal("inside", MIMEUtility.GetBodyFromHTMLDocument("<html><BODY class=x>inside</body></html>"))
         Assert.Equal("<p>no body</p>", MIMEUtility.GetBodyFromHTMLDocument("<p>no body</p>"))
         Assert.Equal("café", MIMEUtility.ConvertCharsetToUTF8("café", "utf-8"))

@@ -4,7 +4,7 @@
 Public Class MessageTests
 
     <Fact>
-    Public Sub J1_Load_ReadsHeadersRecipientsAndFlattensNestedParts()
+    Public Sub Load_ReadsHeadersRecipientsAndFlattensNestedParts()
         Dim sSource As String = Eml("From: ""Alice A"" <alice@x.com>", "To: bob@y.com, ""Doe, J"" <j@z.com>", "Cc: carol@z.com",
             "Subject: Re: Why? =?utf-8?Q?caf=C3=A9?=", "Date: Mon, 1 Jun 2026 10:00:00 +0200", "Message-ID: <1@x.com>",
             "Content-Type: multipart/mixed; boundary=""M""", "", "--M", "Content-Type: multipart/alternative; boundary=""A""", "",
@@ -34,7 +34,7 @@ Public Class MessageTests
     End Sub
 
     <Fact>
-    Public Sub J2_Bodies_DecodeEachTransferEncodingAndCharsetAndConvertTheMissingForm()
+    Public Sub Bodies_DecodeEachTransferEncodingAndCharsetAndConvertTheMissingForm()
         Dim oMessage As MIMEMessage = Loaded("Subject: Bodies", "Content-Type: multipart/alternative; boundary=""A""", "",
             "--A", "Content-Type: text/plain; charset=iso-8859-1", "Content-Transfer-Encoding: quoted-printable", "", "Caf=E9 au lait, a long=", "line.",
             "--A", "Content-Type: text/html; charset=utf-8", "Content-Transfer-Encoding: base64", "",
@@ -60,7 +60,7 @@ Public Class MessageTests
     End Sub
 
     <Fact>
-    Public Sub J4_Files_LoadSaveAndMissingPath()
+    Public Sub Files_LoadSaveAndMissingPath()
         Dim sPath As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".eml")
         Try
             File.WriteAllText(sPath, Eml("From: alice@x.com", "To: bob@y.com", "Subject: Lunch", "", "Line one", "Line two", ""))
@@ -96,7 +96,7 @@ Public Class MessageTests
     End Sub
 
     <Fact>
-    Public Sub J4_Files_LFLineEndsKeepTheBodyAfterLoadAndHeadersOnlySave()
+    Public Sub Files_LFLineEndsKeepTheBodyAfterLoadAndHeadersOnlySave()
         Dim sPath As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".eml")
         Try
             File.WriteAllText(sPath, String.Join(vbLf, "From: a@a.org", "Subject: lf", "", "Line one", "Line two"))
@@ -116,7 +116,7 @@ Public Class MessageTests
     End Sub
 
     <Fact>
-    Public Sub J5_Compose_BuildsAMessageThatLoadsBack()
+    Public Sub Compose_BuildsAMessageThatLoadsBack()
         Dim oMessage As New MIMEMessage("Café menu", "Bob Smith <bob@x.com>", "alice@y.com, ""Doe, J"" <j@z.com>", "Soup" & vbCrLf & "Bread", "<p>Soup</p>")
         Assert.Equal("Soup" & vbCrLf & "Bread", oMessage.GetTextBody())
         oMessage.SetBodyHTML("<p>Soup &amp; bread</p>", True)
@@ -158,7 +158,7 @@ Public Class MessageTests
     End Function
 
     <Fact>
-    Public Sub J6_Serialise_ChoosesTheLayoutFromTheParts()
+    Public Sub Serialise_ChoosesTheLayoutFromTheParts()
         Dim oSingle As New MIMEMessage()
         oSingle.SetSubject("One")
         oSingle.SetBodyText("Only text")
@@ -194,7 +194,7 @@ Public Class MessageTests
     End Sub
 
     <Fact>
-    Public Sub J6_Serialise_LongTextIsWrappedAndUnchangedAfterReloads()
+    Public Sub Serialise_LongTextIsWrappedAndUnchangedAfterReloads()
         Dim sText As String = String.Join(" ", Enumerable.Repeat("Grüße", 40)) & vbCrLf & "9."
         Dim oMessage As New MIMEMessage("Long", "a@x.com", "b@y.com", sText, "<p>x</p>")
         Dim sSerialised As String = oMessage.SerialiseMessage()
@@ -205,7 +205,7 @@ Public Class MessageTests
     End Sub
 
     <Fact>
-    Public Sub J7_ReplyAndForward_SetRecipientsSubjectAndQuoteTheOriginal()
+    Public Sub ReplyAndForward_SetRecipientsSubjectAndQuoteTheOriginal()
         Dim oReply As MIMEMessage = PlainMessage()
         Assert.True(oReply.Reply("alice@x.com", Nothing, "RE: Lunch", "Yes", "<p>Yes</p>"))
         Assert.Equal("RE: Lunch", oReply.Subject)
@@ -240,7 +240,7 @@ Public Class MessageTests
     End Sub
 
     <Fact>
-    Public Sub J8_ConvertIMGCIDToGetContent_PointsCidImagesAtTheContentPage()
+    Public Sub ConvertIMGCIDToGetContent_PointsCidImagesAtTheContentPage()
         Dim oMessage As New MIMEMessage()
         Assert.Equal("<p><img src=""getcontent.aspx?CID=img1@x"" originalsrc=""cid:img1@x""><img src=""http://x/y.png""></p>",
                      oMessage.ConvertIMGCIDToGetContent("<p><img src=""cid:img1@x""><img src=""http://x/y.png""></p>"))

@@ -9,7 +9,7 @@ Public Class PartTests
     Private Shared ReadOnly HelloAndRun As Byte() = {72, 101, 108, 108, 111, 144, 144, 144, 144, 144, 144, 65, 66}
 
     <Fact>
-    Public Sub J3_Attachments_AreListedNamedAndDecoded()
+    Public Sub Attachments_AreListedNamedAndDecoded()
         Dim oMessage As New MIMEMessage()
         oMessage.AttachmentExtension = ".eml"
         oMessage.Load(Eml("From: a@x.com", "Subject: Files", "Content-Type: multipart/mixed; boundary=""B1""", "",
@@ -42,7 +42,7 @@ Public Class PartTests
     End Sub
 
     <Fact>
-    Public Sub J11_MIMEEncoding_EncodesHeadersAndDecodesUUAndBinHex()
+    Public Sub MIMEEncoding_EncodesHeadersAndDecodesUUAndBinHex()
         Dim oEncoding As New MIMEEncoding()
         Assert.Equal("=?utf-8?Q?Caf=C3=A9_=3F_=5F_=3D?=", oEncoding.EncodeMIMEHeader("Café ? _ =", "utf-8"))
         Assert.Equal("plain", oEncoding.EncodeMIMEHeader("plain", ""))
@@ -76,7 +76,7 @@ Public Class PartTests
         "--M" & vbCrLf & "Content-Type: image/gif; name=""p.gif""" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "R0lG" & vbCrLf & "--M--" & vbCrLf
 
     <Fact>
-    Public Sub J14_MIMEBoundaryList_NumbersKeepsContainersAndFilters()
+    Public Sub MIMEBoundaryList_NumbersKeepsContainersAndFilters()
         Dim oTop As New MIMEBoundary()
         Dim iPosition As Integer = 0
         oTop.GetHeaderBlock(Nested, iPosition)
@@ -103,7 +103,7 @@ Public Class PartTests
     End Sub
 
     <Fact>
-    Public Sub J14_MIMEBoundary_BuildsAndSerialisesAPart()
+    Public Sub MIMEBoundary_BuildsAndSerialisesAPart()
         Dim oPart As New MIMEBoundary("application/pdf", New Byte() {1, 2, 3}, "base64", Nothing, "x.pdf", "X doc.pdf")
         Assert.Equal(Eml("Content-Type: application/pdf;", vbTab & "name=""X doc.pdf""", "Content-Transfer-Encoding: base64",
                          "Content-Disposition: attachment;", vbTab & "filename=""x.pdf""", "", "AQID"), oPart.Serialise())
