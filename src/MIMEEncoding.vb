@@ -30,29 +30,24 @@ Public Class MIMEEncoding
         Dim ArrayIndex As Integer
         Dim MaxIndex As Integer
         Dim DataLength As Integer
-        Dim LineConvert As String
         Dim Output As String
-        Dim tmp As Integer
+        Dim TablePos As Integer
         Dim Count As Short
         Dim Ptr As Integer
         Dim StartOver As Boolean
         Dim NewArray() As Byte
-        Dim BufCopy As String
-        Dim MultipartLineFeed As Boolean
-        Dim [Continue] As Boolean
+        Dim AfterRunMarker As Boolean
 
         On Error GoTo ErrorHandler
-        LineConvert = ""
         Output = ""
-        BufCopy = ""
         Count = 0
         ReDim ArrayIn(Len(InString))
         ReDim ArrayOut(Len(InString))
         For index = 1 To Len(InString)
-            tmp = InStr(1, BINHEX_table, Mid(InString, index, 1), vbBinaryCompare)
+            TablePos = InStr(1, BINHEX_table, Mid(InString, index, 1), vbBinaryCompare)
             ' Characters outside the table, such as line breaks, are skipped.
-            If tmp > 0 Then
-                ArrayIn(Ptr) = tmp - 1
+            If TablePos > 0 Then
+                ArrayIn(Ptr) = TablePos - 1
                 Ptr = Ptr + 1
             End If
         Next
@@ -116,7 +111,6 @@ Public Class MIMEEncoding
             End If
 
         Loop
-        ByteArrayToString(NewArray, BufCopy)
         Size = 20
         ' ReDim gives 21 elements, and only the first 20 are filled.
         ReDim NewArray(20)
@@ -154,26 +148,23 @@ Public Class MIMEEncoding
             End If
 
         Loop
-        ByteArrayToString(NewArray, BufCopy)
         ' Bytes 10 to 13 of that block form a big-endian length, so 0, 0, 1, 2 gives 258. The
         ' output is cut to this length.
         DataLength = 16777216 * NewArray(10) + 65536 * NewArray(11) + 256 * NewArray(12) + NewArray(13)
-        [Continue] = True
-        Ptr = 0
         ArrayIndex = 0
         MaxIndex = UBound(ArrayIn, 1) - 1
-        MultipartLineFeed = False
+        AfterRunMarker = False
         ' In this pass a 144 is kept in the output, and the byte after it is written to the next
         ' slot and then overwritten by the following byte. Runs are not expanded.
         Do While ArrayIndex < DataLength
             If ArrayIndex <= MaxIndex Then
                 If Count = 1 Then
                     ArrayOut(ArrayIndex) = ArrayIn(index) * 4 + ArrayIn(index + 1) \ 16
-                    If MultipartLineFeed Then
-                        MultipartLineFeed = False
+                    If AfterRunMarker Then
+                        AfterRunMarker = False
                     Else
                         If ArrayOut(ArrayIndex) = 144 Then
-                            MultipartLineFeed = True
+                            AfterRunMarker = True
                         End If
 
                         ArrayIndex = ArrayIndex + 1
@@ -186,11 +177,11 @@ Public Class MIMEEncoding
             If ArrayIndex <= MaxIndex Then
                 If Count = 2 Then
                     ArrayOut(ArrayIndex) = ((ArrayIn(index + 1) Or &H30) - &H30) * 16 + ArrayIn(index + 2) \ 4
-                    If MultipartLineFeed Then
-                        MultipartLineFeed = False
+                    If AfterRunMarker Then
+                        AfterRunMarker = False
                     Else
                         If ArrayOut(ArrayIndex) = 144 Then
-                            MultipartLineFeed = True
+                            AfterRunMarker = True
                         End If
 
                         ArrayIndex = ArrayIndex + 1
@@ -203,11 +194,11 @@ Public Class MIMEEncoding
             If ArrayIndex <= MaxIndex Then
                 If Count = 3 Then
                     ArrayOut(ArrayIndex) = ((ArrayIn(index + 2) Or &H3C) - &H3C) * 64 + ArrayIn(index + 3)
-                    If MultipartLineFeed Then
-                        MultipartLineFeed = False
+                    If AfterRunMarker Then
+                        AfterRunMarker = False
                     Else
                         If ArrayOut(ArrayIndex) = 144 Then
-                            MultipartLineFeed = True
+                            AfterRunMarker = True
                         End If
 
                         ArrayIndex = ArrayIndex + 1
@@ -244,30 +235,22 @@ ErrorHandler:
         Dim ArrayIndex As Integer
         Dim MaxIndex As Integer
         Dim DataLength As Integer
-        Dim LineConvert As String
-        Dim Output As String
-        Dim tmp As Integer
+        Dim TablePos As Integer
         Dim Count As Short
-        Dim Ptr As Integer
         Dim StartOver As Boolean
         Dim j As Integer
         Dim Repeat As Integer
         Dim RepeatChar As Byte
-        Dim BufCopy As String
-        Dim MultipartLineFeed As Boolean
-        Dim [Continue] As Boolean
+        Dim AfterRunMarker As Boolean
 
         On Error GoTo ErrorHandler
-        LineConvert = ""
-        Output = ""
-        BufCopy = ""
         Count = 0
         ReDim ArrayIn(Len(InString))
         ReDim ArrayOut(Len(InString))
         For index = 1 To Len(InString)
-            tmp = InStr(1, BINHEX_table, Mid(InString, index, 1), vbBinaryCompare)
-            If tmp > 0 Then
-                ArrayIn(index - 1) = tmp - 1
+            TablePos = InStr(1, BINHEX_table, Mid(InString, index, 1), vbBinaryCompare)
+            If TablePos > 0 Then
+                ArrayIn(index - 1) = TablePos - 1
             Else
                 ArrayIn(index - 1) = 0
             End If
@@ -327,14 +310,13 @@ ErrorHandler:
             End If
 
         Loop
-        ByteArrayToStringASCII(NewArray, BufCopy)
         Size = 20
         ReDim NewArray(20)
         ArrayIndex = 0
-        MultipartLineFeed = False
+        AfterRunMarker = False
         Do While ArrayIndex < Size
             If Count = 1 And ArrayIndex < Size Then
-                If MultipartLineFeed Then
+                If AfterRunMarker Then
                     Repeat = ArrayIn(index) * 4 + ArrayIn(index + 1) \ 16
                     If Repeat = 0 Then
                         NewArray(ArrayIndex) = 144
@@ -347,10 +329,10 @@ ErrorHandler:
                         Next
                     End If
 
-                    MultipartLineFeed = False
+                    AfterRunMarker = False
                 Else
                     If ArrayIn(index) * 4 + ArrayIn(index + 1) \ 16 = 144 Then
-                        MultipartLineFeed = True
+                        AfterRunMarker = True
                     Else
                         NewArray(ArrayIndex) = ArrayIn(index) * 4 + ArrayIn(index + 1) \ 16
                         RepeatChar = NewArray(ArrayIndex)
@@ -367,7 +349,7 @@ ErrorHandler:
                     Exit Do
                 End If
 
-                If MultipartLineFeed Then
+                If AfterRunMarker Then
                     Repeat = ((ArrayIn(index + 1) Or &H30) - &H30) * 16 + ArrayIn(index + 2) \ 4
                     If Repeat = 0 Then
                         NewArray(ArrayIndex) = 144
@@ -380,10 +362,10 @@ ErrorHandler:
                         Next
                     End If
 
-                    MultipartLineFeed = False
+                    AfterRunMarker = False
                 Else
                     If ((ArrayIn(index + 1) Or &H30) - &H30) * 16 + ArrayIn(index + 2) \ 4 = 144 Then
-                        MultipartLineFeed = True
+                        AfterRunMarker = True
                     Else
                         NewArray(ArrayIndex) = ((ArrayIn(index + 1) Or &H30) - &H30) * 16 + ArrayIn(index + 2) \ 4
                         RepeatChar = NewArray(ArrayIndex)
@@ -400,7 +382,7 @@ ErrorHandler:
                     Exit Do
                 End If
 
-                If MultipartLineFeed Then
+                If AfterRunMarker Then
                     Repeat = ((ArrayIn(index + 2) Or &H3C) - &H3C) * 64 + ArrayIn(index + 3)
                     If Repeat = 0 Then
                         NewArray(ArrayIndex) = 144
@@ -413,10 +395,10 @@ ErrorHandler:
                         Next
                     End If
 
-                    MultipartLineFeed = False
+                    AfterRunMarker = False
                 Else
                     If ((ArrayIn(index + 2) Or &H3C) - &H3C) * 64 + ArrayIn(index + 3) = 144 Then
-                        MultipartLineFeed = True
+                        AfterRunMarker = True
                     Else
                         NewArray(ArrayIndex) = ((ArrayIn(index + 2) Or &H3C) - &H3C) * 64 + ArrayIn(index + 3)
                         RepeatChar = NewArray(ArrayIndex)
@@ -434,7 +416,6 @@ ErrorHandler:
             End If
 
         Loop
-        ByteArrayToStringASCII(NewArray, BufCopy)
         DataLength = 16777216 * NewArray(10) + 65536 * NewArray(11) + 256 * NewArray(12) + NewArray(13)
         ' Each group of 4 input characters yields 3 bytes, and a run-length pair of 2 bytes expands to at most 255 bytes
         Dim MaxDataLength As Long = (CLng(UBound(ArrayIn)) \ 4 + 1) * 3 * 128
@@ -445,18 +426,16 @@ ErrorHandler:
 
         ' ArrayOut holds DataLength + 1 elements here and is cut to exactly DataLength at the end.
         ReDim Preserve ArrayOut(DataLength)
-        [Continue] = True
-        Ptr = 0
         ArrayIndex = 0
         MaxIndex = UBound(ArrayIn)
-        MultipartLineFeed = False
+        AfterRunMarker = False
         Do While ArrayIndex < DataLength
             If ArrayIndex <= DataLength Then
                 If Count = 1 Then
                     ' After a 144 the next value is a count. A count of 0 writes a literal 144; n
                     ' writes the previous byte n-1 more times, since one copy is already out. For
                     ' example, 65, 144, 4 gives four 65s.
-                    If MultipartLineFeed Then
+                    If AfterRunMarker Then
                         Repeat = ArrayIn(index) * 4 + ArrayIn(index + 1) \ 16
                         If Repeat = 0 Then
                             ArrayOut(ArrayIndex) = 144
@@ -469,10 +448,10 @@ ErrorHandler:
                             Next
                         End If
 
-                        MultipartLineFeed = False
+                        AfterRunMarker = False
                     Else
                         If ArrayIn(index) * 4 + ArrayIn(index + 1) \ 16 = 144 Then
-                            MultipartLineFeed = True
+                            AfterRunMarker = True
                         Else
                             ArrayOut(ArrayIndex) = ArrayIn(index) * 4 + ArrayIn(index + 1) \ 16
                             RepeatChar = ArrayOut(ArrayIndex)
@@ -487,7 +466,7 @@ ErrorHandler:
 
             If ArrayIndex <= DataLength Then
                 If Count = 2 Then
-                    If MultipartLineFeed Then
+                    If AfterRunMarker Then
                         Repeat = ((ArrayIn(index + 1) Or &H30) - &H30) * 16 + ArrayIn(index + 2) \ 4
                         If Repeat = 0 Then
                             ArrayOut(ArrayIndex) = 144
@@ -500,10 +479,10 @@ ErrorHandler:
                             Next
                         End If
 
-                        MultipartLineFeed = False
+                        AfterRunMarker = False
                     Else
                         If ((ArrayIn(index + 1) Or &H30) - &H30) * 16 + ArrayIn(index + 2) \ 4 = 144 Then
-                            MultipartLineFeed = True
+                            AfterRunMarker = True
                         Else
                             ArrayOut(ArrayIndex) = ((ArrayIn(index + 1) Or &H30) - &H30) * 16 + ArrayIn(index + 2) \ 4
                             RepeatChar = ArrayOut(ArrayIndex)
@@ -518,7 +497,7 @@ ErrorHandler:
 
             If ArrayIndex <= DataLength Then
                 If Count = 3 Then
-                    If MultipartLineFeed Then
+                    If AfterRunMarker Then
                         Repeat = ((ArrayIn(index + 2) Or &H3C) - &H3C) * 64 + ArrayIn(index + 3)
                         If Repeat = 0 Then
                             ArrayOut(ArrayIndex) = 144
@@ -531,10 +510,10 @@ ErrorHandler:
                             Next
                         End If
 
-                        MultipartLineFeed = False
+                        AfterRunMarker = False
                     Else
                         If ((ArrayIn(index + 2) Or &H3C) - &H3C) * 64 + ArrayIn(index + 3) = 144 Then
-                            MultipartLineFeed = True
+                            AfterRunMarker = True
                         Else
                             ArrayOut(ArrayIndex) = ((ArrayIn(index + 2) Or &H3C) - &H3C) * 64 + ArrayIn(index + 3)
                             RepeatChar = ArrayOut(ArrayIndex)
@@ -564,16 +543,16 @@ ErrorHandler:
     ''' </summary>
     Public Shared Function UUDecode(Chars As Char(), numBytes As Integer) As String
         Dim sb As New StringBuilder
-        Dim exp As Integer
+        Dim index As Integer
         Dim byte4(4 - 1) As Byte
         Dim byte3(3 - 1) As Byte
 
-        For exp = 0 To Chars.Length - 1 Step 4
+        For index = 0 To Chars.Length - 1 Step 4
 
-            byte4(0) = CByte(Asc(Chars(exp + 0)))
-            byte4(1) = CByte(Asc(Chars(exp + 1)))
-            byte4(2) = CByte(Asc(Chars(exp + 2)))
-            byte4(3) = CByte(Asc(Chars(exp + 3)))
+            byte4(0) = CByte(Asc(Chars(index + 0)))
+            byte4(1) = CByte(Asc(Chars(index + 1)))
+            byte4(2) = CByte(Asc(Chars(index + 2)))
+            byte4(3) = CByte(Asc(Chars(index + 3)))
 
             ' A backquote stands for value 0, the same as a space.
             If byte4(0) = CByte(Asc("`")) Then byte4(0) = CByte(Asc(" "))
@@ -614,7 +593,7 @@ ErrorHandler:
     ''' </summary>
     Public Function EncodeMIMEHeader(sHeader As String, sHeaderCharset As String, Optional EncodeCRLF As Boolean = False) As String
         If IsNothing(sHeader) Then Return ""
-        Dim sHeader64 = ""
+        Dim sEncodedHeader = ""
         Dim UseEncode = False
         If sHeaderCharset.Length > 0 AndAlso IsMultibyteCharset(sHeaderCharset) Then
             UseEncode = True
@@ -632,19 +611,19 @@ ErrorHandler:
         End If
 
         If Not UseEncode Then
-            sHeader64 = sHeader
+            sEncodedHeader = sHeader
         Else
             Dim byteHeader() As Byte = System.Text.Encoding.GetEncoding(sHeaderCharset).GetBytes(sHeader)
             ' An encoding that yields no bytes leaves the header as it was.
             If byteHeader.Length > 0 Then
-                sHeader64 = "=?" & sHeaderCharset & "?Q?" & Replace(QuotedPrintableEncode(byteHeader, EncodeCRLF), " ", "_") & "?="
+                sEncodedHeader = "=?" & sHeaderCharset & "?Q?" & Replace(QuotedPrintableEncode(byteHeader, EncodeCRLF), " ", "_") & "?="
             Else
-                sHeader64 = sHeader
+                sEncodedHeader = sHeader
             End If
 
         End If
 
-        Return sHeader64
+        Return sEncodedHeader
     End Function
 
     ''' <summary>
@@ -654,7 +633,7 @@ ErrorHandler:
     Public Shared Function UUDecodeString(InString As String, Bytes As Integer) As String
         Dim ArrayIn() As Byte
         Dim ArrayOut() As Byte
-        Dim MaxIndex As Integer
+        Dim Group As Integer
         Dim Output As String
 
         Output = ""
@@ -662,14 +641,14 @@ ErrorHandler:
         ' ReDim takes an upper bound, so the buffer has one element more than 3 bytes per group; 8
         ' characters give 7 elements.
         ReDim ArrayOut(Len(InString) / 4 * 3)
-        For MaxIndex = 0 To Len(InString) / 4 - 1
-            If ArrayIn(MaxIndex * 4 + 0) = 96 Then ArrayIn(MaxIndex * 4 + 0) = Asc(" ")
-            If ArrayIn(MaxIndex * 4 + 1) = 96 Then ArrayIn(MaxIndex * 4 + 1) = Asc(" ")
-            If ArrayIn(MaxIndex * 4 + 2) = 96 Then ArrayIn(MaxIndex * 4 + 2) = Asc(" ")
-            If ArrayIn(MaxIndex * 4 + 3) = 96 Then ArrayIn(MaxIndex * 4 + 3) = Asc(" ")
-            ArrayOut(MaxIndex * 3 + 0) = CByte(((ArrayIn(MaxIndex * 4 + 0) - Asc(" ")) * 4) + ((ArrayIn(MaxIndex * 4 + 1) - Asc(" ")) \ 16))
-            ArrayOut(MaxIndex * 3 + 1) = CByte(((ArrayIn(MaxIndex * 4 + 1) Mod 16) * 16) + ((ArrayIn(MaxIndex * 4 + 2) - Asc(" ")) \ 4))
-            ArrayOut(MaxIndex * 3 + 2) = CByte(((ArrayIn(MaxIndex * 4 + 2) Mod 4) * 64) + (ArrayIn(MaxIndex * 4 + 3) - Asc(" ")))
+        For Group = 0 To Len(InString) / 4 - 1
+            If ArrayIn(Group * 4 + 0) = 96 Then ArrayIn(Group * 4 + 0) = Asc(" ")
+            If ArrayIn(Group * 4 + 1) = 96 Then ArrayIn(Group * 4 + 1) = Asc(" ")
+            If ArrayIn(Group * 4 + 2) = 96 Then ArrayIn(Group * 4 + 2) = Asc(" ")
+            If ArrayIn(Group * 4 + 3) = 96 Then ArrayIn(Group * 4 + 3) = Asc(" ")
+            ArrayOut(Group * 3 + 0) = CByte(((ArrayIn(Group * 4 + 0) - Asc(" ")) * 4) + ((ArrayIn(Group * 4 + 1) - Asc(" ")) \ 16))
+            ArrayOut(Group * 3 + 1) = CByte(((ArrayIn(Group * 4 + 1) Mod 16) * 16) + ((ArrayIn(Group * 4 + 2) - Asc(" ")) \ 4))
+            ArrayOut(Group * 3 + 2) = CByte(((ArrayIn(Group * 4 + 2) Mod 4) * 64) + (ArrayIn(Group * 4 + 3) - Asc(" ")))
 
         Next
         ByteArrayToStringASCII(ArrayOut, Output)
@@ -679,18 +658,18 @@ ErrorHandler:
     Public Shared Function UUDecodeStringToArray(InString As String, Bytes As Integer) As Byte()
         Dim ArrayIn() As Byte
         Dim ArrayOut() As Byte
-        Dim MaxIndex As Integer
+        Dim Group As Integer
 
         ArrayIn = ConvertStringToByteArrayEx(InString)
         ReDim ArrayOut(Len(InString) / 4 * 3)
-        For MaxIndex = 0 To Len(InString) / 4 - 1
-            If ArrayIn(MaxIndex * 4 + 0) = 96 Then ArrayIn(MaxIndex * 4 + 0) = Asc(" ")
-            If ArrayIn(MaxIndex * 4 + 1) = 96 Then ArrayIn(MaxIndex * 4 + 1) = Asc(" ")
-            If ArrayIn(MaxIndex * 4 + 2) = 96 Then ArrayIn(MaxIndex * 4 + 2) = Asc(" ")
-            If ArrayIn(MaxIndex * 4 + 3) = 96 Then ArrayIn(MaxIndex * 4 + 3) = Asc(" ")
-            ArrayOut(MaxIndex * 3 + 0) = CByte(((ArrayIn(MaxIndex * 4 + 0) - Asc(" ")) * 4) + ((ArrayIn(MaxIndex * 4 + 1) - Asc(" ")) \ 16))
-            ArrayOut(MaxIndex * 3 + 1) = CByte(((ArrayIn(MaxIndex * 4 + 1) Mod 16) * 16) + ((ArrayIn(MaxIndex * 4 + 2) - Asc(" ")) \ 4))
-            ArrayOut(MaxIndex * 3 + 2) = CByte(((ArrayIn(MaxIndex * 4 + 2) Mod 4) * 64) + (ArrayIn(MaxIndex * 4 + 3) - Asc(" ")))
+        For Group = 0 To Len(InString) / 4 - 1
+            If ArrayIn(Group * 4 + 0) = 96 Then ArrayIn(Group * 4 + 0) = Asc(" ")
+            If ArrayIn(Group * 4 + 1) = 96 Then ArrayIn(Group * 4 + 1) = Asc(" ")
+            If ArrayIn(Group * 4 + 2) = 96 Then ArrayIn(Group * 4 + 2) = Asc(" ")
+            If ArrayIn(Group * 4 + 3) = 96 Then ArrayIn(Group * 4 + 3) = Asc(" ")
+            ArrayOut(Group * 3 + 0) = CByte(((ArrayIn(Group * 4 + 0) - Asc(" ")) * 4) + ((ArrayIn(Group * 4 + 1) - Asc(" ")) \ 16))
+            ArrayOut(Group * 3 + 1) = CByte(((ArrayIn(Group * 4 + 1) Mod 16) * 16) + ((ArrayIn(Group * 4 + 2) - Asc(" ")) \ 4))
+            ArrayOut(Group * 3 + 2) = CByte(((ArrayIn(Group * 4 + 2) Mod 4) * 64) + (ArrayIn(Group * 4 + 3) - Asc(" ")))
 
         Next
         ' Bytes of zero or less keeps the whole buffer, including that extra trailing element.
