@@ -80,7 +80,7 @@ Public Class MIMEBoundaryList
     ''' </summary>
     Public Function GetBoundaryByContentType(sContentType As String, Optional BoundaryFilter As MIMEBoundaryTypeFilter = MIMEBoundaryTypeFilter.ExcludeAttachments) As MIMEBoundary
         For Each boundary In Me
-            If boundary.ContentType.ToLowerInvariant.Contains(sContentType.ToLowerInvariant.ToLower) Then
+            If boundary.ContentType.ToLowerInvariant.Contains(sContentType.ToLowerInvariant) Then
                 Select Case BoundaryFilter
                     Case MIMEBoundaryTypeFilter.All
                         Return boundary
@@ -118,15 +118,14 @@ Public Class MIMEBoundaryList
         ' NOTE staring pos = location of the Parent.BoundaryID
 
         If ParentBoundary IsNot Nothing Then
-            Dim ParentBoundaryEof As String = ""
+            Dim ParentDelimiter As String = ""
             If Not String.IsNullOrEmpty(ParentBoundary.BoundaryId) Then
-                ParentBoundaryEof = "--" & ParentBoundary.BoundaryId
+                ParentDelimiter = "--" & ParentBoundary.BoundaryId
                 ' Find the parent's delimiter, then move past the line break (CRLF or LF) that
                 ' ends its line. A missing delimiter gives -1, and a match at index 0 stays 0;
                 ' both skip all parsing below.
-                StartOfBoundaryPos = Content.IndexOf(ParentBoundaryEof, StartOfBoundaryPos)
+                StartOfBoundaryPos = Content.IndexOf(ParentDelimiter, StartOfBoundaryPos)
                 If (StartOfBoundaryPos > 0) Then
-                    ' В некоторых боундари после imf (ParentBoundaryEof) может идти CRLF подчистим его.
                     Dim LFPos As Integer = Content.IndexOf(vbLf, StartOfBoundaryPos)
                     If LFPos > 0 Then
                         StartOfBoundaryPos = FindAndSkipOver(Content, vbLf, LFPos)
@@ -143,7 +142,7 @@ Public Class MIMEBoundaryList
             Dim BoundaryEnd As Integer
             Dim bLastContainerReached As Boolean = False
             Do ' Get all of the boundaries when boundaries are contained below other boundaries
-                Dim MoveNext = False
+                Dim bNoHeaderBlock = False
                 Dim Boundary As New MIMEBoundary
                 '//
                 '// Set up the boundary properties
@@ -157,7 +156,7 @@ Public Class MIMEBoundaryList
                 ' its headers are set empty rather than read.
                 If (Content(StartOfBoundaryPos) = vbLf) Then
                     StartOfBoundaryPos += 1
-                    MoveNext = True
+                    bNoHeaderBlock = True
                 End If
 
                 StartOfBoundaryPos = SkipHeaderWhiteSpaceEx(Content, StartOfBoundaryPos)
@@ -166,7 +165,7 @@ Public Class MIMEBoundaryList
                 End If   ' Avoid out of bounds errors
 
                 '// Get boundary header (fields/values)
-                If MoveNext Then
+                If bNoHeaderBlock Then
                     Boundary.HeadersContent = String.Empty
                 Else
                     Boundary.GetHeaderBlock(Content, StartOfBoundaryPos)
@@ -206,11 +205,11 @@ Public Class MIMEBoundaryList
                     ' Without a parent there is no delimiter to search for. BoundaryEnd keeps its
                     ' initial 0, and the loop ends after one part.
                     If ParentBoundary IsNot Nothing Then
-                        Dim ParentBoundaryBoundaryEof As String = "--" & ParentBoundary.BoundaryId
+                        Dim ParentDelimiter As String = "--" & ParentBoundary.BoundaryId
                         StartOfBoundaryPos = SkipHeaderWhiteSpaceEx(Content, StartOfBoundaryPos)
                         ' An empty parent boundary id makes the part run to the end of Content.
                         If Not String.IsNullOrEmpty(ParentBoundary.BoundaryId) And StartOfBoundaryPos >= 0 Then
-                            BoundaryEnd = Content.IndexOf(ParentBoundaryBoundaryEof, StartOfBoundaryPos)
+                            BoundaryEnd = Content.IndexOf(ParentDelimiter, StartOfBoundaryPos)
                         Else
                             BoundaryEnd = Content.Length
                         End If
@@ -240,11 +239,11 @@ Public Class MIMEBoundaryList
                                     ' exactly, in lower case.
                                     Dim sHeader = ""
                                     Dim sFileName = ""
-                                    Dim Msg = New MIMEMessage()
-                                    Msg.Load(Boundary.BoundaryContent)
-                                    Dim s = Msg.GetHeaderValue("Subject", HeaderItem.EncodingType.None, False)
-                                    Dim dummy = ""
-                                    sHeader = DecodeMIMEHeader(s, dummy, False, False)
+                                    Dim oMessage = New MIMEMessage()
+                                    oMessage.Load(Boundary.BoundaryContent)
+                                    Dim sRawSubject = oMessage.GetHeaderValue("Subject", HeaderItem.EncodingType.None, False)
+                                    Dim sCharSet = ""
+                                    sHeader = DecodeMIMEHeader(sRawSubject, sCharSet, False, False)
                                     If String.IsNullOrEmpty(sHeader) Then
                                         sFileName = "ATT" & String.Format("{0:d5}", Me.Count + 1) & Me.AttachmentExtension
                                     Else
@@ -258,7 +257,7 @@ Public Class MIMEBoundaryList
                                 Add(Boundary)
                             End If
                             '// Remove the end boundary plus white space
-                            BoundaryEnd += ParentBoundaryBoundaryEof.Length
+                            BoundaryEnd += ParentDelimiter.Length
 
                             ' Two dashes right after the delimiter mark the closing one, and any
                             ' text after it is left unread. Otherwise the next part starts on the
