@@ -762,7 +762,7 @@ Imports System.Web
     ' result is never assigned, so it is always False.
     Select Case TransferEncoding.ToLowerInvariant
       Case "quoted-printable"
-        Me.BoundaryContent = QuotedPrintableEncode(Data, False).ToString
+        Me.BoundaryContent = QuotedPrintableEncode(Data, False)
         Me.BoundaryContent = modQuotedPrintable.QuotedPrintableSplitBody(Me.BoundaryContent, 0)
         Me.ContentTransferEncoding = TransferEncoding
       Case "base64"
@@ -789,10 +789,10 @@ Imports System.Web
   ''' Decodes the contents of a boundary encoded with uuencode.
   ''' </summary>
   ''' <param name="sContent">Content to decode.</param>
-  ''' <param name="sContentDepositionFileName">The filename in the begin statement is returned here if available.</param>
+  ''' <param name="sContentDispositionFileName">The filename in the begin statement is returned here if available.</param>
   ''' <returns>byte array containing the original data.</returns>
   ''' <remarks></remarks>
-  Private Function UUDecodeBoundary(ByVal sContent As String, Optional ByRef sContentDepositionFileName As String = Nothing) As Byte()
+  Private Function UUDecodeBoundary(ByVal sContent As String, Optional ByRef sContentDispositionFileName As String = Nothing) As Byte()
 
     ' Splitting on CR and LF separately with empty entries removed handles both CRLF and bare LF
     ' content.
@@ -802,12 +802,12 @@ Imports System.Web
 
     For Each sLine In arrLines
       If Left(sLine, 6).ToLowerInvariant = "begin " Then
-        If Not sContentDepositionFileName Is Nothing Then
+        If Not sContentDispositionFileName Is Nothing Then
           If IsNumeric(Mid(sLine, 7, 3)) Then
             ' For "begin 644 file.txt", the three characters from position 7 are the numeric mode
             ' and the name starts at position 11, giving "file.txt". The name is only captured
             ' when the caller passes a non-Nothing variable.
-            sContentDepositionFileName = Mid(sLine, 11)
+            sContentDispositionFileName = Mid(sLine, 11)
           End If
         End If
       Else 'decode
@@ -1029,10 +1029,6 @@ Imports System.Web
 
   Public Function GetContent(ByVal sFormat As String, Optional ByVal sInheritedCharset As String = "") As String
 
-    Dim sPerformanceDebug As String 'Holds the performance indicator
-    Dim sw As New Stopwatch
-    sw.Start()
-
     ' The inherited charset is stored in CharSet, so later calls keep it even when they pass a
     ' different sInheritedCharset.
     If String.IsNullOrEmpty(CharSet) Then CharSet = sInheritedCharset
@@ -1043,12 +1039,6 @@ Imports System.Web
     Else
       sContentType = "text/plain"
     End If
-
-    sw.Stop()
-    Dim elapsed As TimeSpan = sw.Elapsed
-    sPerformanceDebug = String.Format("{0:00}:{1:00}:{2:00}.{3:00}", elapsed.Hours, elapsed.Minutes, elapsed.Seconds, elapsed.Milliseconds)
-    sw.Reset()
-    sw.Start()
 
     'if MIME section is html and content is not, apply html to text conversion
     'if MIME section is not and content is html, strip out html tags
@@ -1067,10 +1057,6 @@ Imports System.Web
         End Try
       End If
     End If
-
-    sw.Stop()
-    elapsed = sw.Elapsed
-    sPerformanceDebug = String.Format("{0:00}:{1:00}:{2:00}.{3:00}", elapsed.Hours, elapsed.Minutes, elapsed.Seconds, elapsed.Milliseconds)
 
   End Function
 
