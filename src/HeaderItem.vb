@@ -52,7 +52,7 @@ Public Class HeaderItem
         'Outputs: The sub string from SourceString
         '*****************************************************
         'Modified - 1/10/2004 - Optimised to accept null end string for performance increase
-        Dim EndPos As String
+        Dim EndPos As Integer
         Dim StartPos As Integer
         Dim ReturnString As String
         StartPos = 0
@@ -127,14 +127,14 @@ Public Class HeaderItem
         ret = GetSubString(HeaderValue, search, endstr)
         If ret = "" Then
             'try no quote
-            endstr = HeaderLabel & "="
-            search = ";"
+            search = HeaderLabel & "="
+            endstr = ";"
 
-            ret = GetSubString(HeaderValue, endstr, search)
+            ret = GetSubString(HeaderValue, search, endstr)
             If ret = "" Then
-                endstr = HeaderLabel & "="
-                search = ""
-                ret = GetSubString(HeaderValue, endstr, search)
+                search = HeaderLabel & "="
+                endstr = ""
+                ret = GetSubString(HeaderValue, search, endstr)
             Else
                 'remove if there is a newline in the header value
                 ret = GetListItem(ret, vbCrLf, 1)
@@ -215,7 +215,7 @@ Public Class HeaderItem
         Dim Counter As Integer
         Dim HeaderItems As String
 
-        Dim Language As String
+        Dim CharSet As String
         Dim Encoding As String
         Dim HeaderText As String
         Dim sMiddle As String
@@ -228,11 +228,9 @@ Public Class HeaderItem
         bMIME = False
         headerOut = ""
         HeaderItems = Trim(sHeader)
-        ' Pos2 is still 0 here, so this keeps the whole trimmed header.
-        HeaderItems = Mid(HeaderItems, Pos2 + 1)
         Pos1 = InStr((Pos2 + 1), HeaderItems, "=?")
         If Pos1 = 0 Then
-            DecodeMIMEHeader = headerOut & Mid(HeaderItems, 1)
+            DecodeMIMEHeader = headerOut & HeaderItems
             Return DecodeMIMEHeader
         End If
 
@@ -256,11 +254,11 @@ Public Class HeaderItem
                 Pos2 = InStr(Pos1, HeaderItems, "?=")
 
                 If Pos2 > Pos1 Then
-                    'Now get the Language that this is encoded as
-                    Language = LCase(GetListItem(Mid(HeaderItems, Pos1), "?", 2))
+                    'Now get the CharSet that this is encoded as
+                    CharSet = LCase(GetListItem(Mid(HeaderItems, Pos1), "?", 2))
                     ' When there are several encoded words, this ends up holding the charset of
                     ' the last one decoded.
-                    sHeaderCharset = Language
+                    sHeaderCharset = CharSet
                     'get the Encoding to apply
                     Encoding = LCase(GetListItem(Mid(HeaderItems, Pos1), "?", 3))
                     'get the actual message and de-encode it
@@ -271,7 +269,7 @@ Public Class HeaderItem
                     ' text, which happens when that text starts with "=". For example, in
                     ' "=?iso?Q?=41?=" the first "?=" is at Pos1+7, which is Pos1-1+4+3+1. The
                     ' search must then move on to the real terminator.
-                    If Pos2 = Pos1 - 1 + 4 + Len(Language) + Len(Encoding) Then
+                    If Pos2 = Pos1 - 1 + 4 + Len(CharSet) + Len(Encoding) Then
                         'apparently encoding type can be bigger than 1, e.g. Thunderbird generates
                         'subject headers with adjacent encoded words.
                         'hence, check to see if the compiled language and encoding parse the position of the end of the string.
@@ -284,9 +282,6 @@ Public Class HeaderItem
                         End If
                     End If
 
-                    'The pos of the end of the encoding indicator ?= is the pos of the start of the encoding => - 1
-                    'take 4 (the length of ?..?..?=) off
-                    Dim encodedEnd As Integer = Pos2 + Len(HeaderText) + 3
                     If UCase(Encoding) = "Q" Then
                         ' In Q encoding an underscore stands for a space, so it must be replaced
                         ' before quoted-printable decoding.
@@ -299,7 +294,7 @@ Public Class HeaderItem
                         If newHeaderText Is Nothing Then
                             sMiddle = HeaderText
                         Else
-                            sMiddle = modStrings.LocalizeStringToUTFString(Language, newHeaderText)
+                            sMiddle = modStrings.LocalizeStringToUTFString(CharSet, newHeaderText)
                         End If
 
                         ' Text before the encoded word is copied as is, undecoded, unless it is only
@@ -322,7 +317,7 @@ Public Class HeaderItem
                         If Not IsNothing(newHeaderText) Then
                             ' An unknown charset name falls back to the system default, as in the
                             ' Q branch.
-                            HeaderText = modStrings.LocalizeStringToUTFString(Language, newHeaderText)
+                            HeaderText = modStrings.LocalizeStringToUTFString(CharSet, newHeaderText)
                         End If
 
                         headerOut &= Left(HeaderItems, Pos1 - 1) & HeaderText
