@@ -551,10 +551,10 @@ Public Class MIMEMessage
         Return File.GetLastWriteTimeUtc(Me.MessagePath)
       Else
         '' Couldn't Find FileTime
-        Return New DateTime(4501, 1, 1, 0, 0, 0)
+        Return MIMEUtility.NullDate
       End If
     Catch ex As Exception
-      Return New DateTime(4501, 1, 1, 0, 0, 0)
+      Return MIMEUtility.NullDate
     End Try
 
   End Function
@@ -680,7 +680,7 @@ Public Class MIMEMessage
         ' The year 4501 value is the "no date supplied" marker from the default argument; an
         ' existing Date header is then kept, so saving a loaded message again does not change its
         ' date.
-        If oDate = New DateTime(4501, 1, 1, 0, 0, 0) Then
+        If oDate = MIMEUtility.NullDate Then
             If HeaderExists("Date") Then
                 ' Don't overwrite - RFC doesn't allow resend with new date
             Else
@@ -690,7 +690,7 @@ Public Class MIMEMessage
 
         ' The marker can only remain here when a Date header already exists, and in that case
         ' nothing is written.
-        If oDate <> New DateTime(4501, 1, 1, 0, 0, 0) Then
+        If oDate <> MIMEUtility.NullDate Then
 
 
             Dim sDate As String = oDate.ToString("r", Globalization.DateTimeFormatInfo.InvariantInfo)
@@ -1541,18 +1541,18 @@ Public Class MIMEMessage
 
 
     Public Function ListAttachments(Optional ByVal bTreatComplexTypesAsAttachments As Boolean = True, Optional ByVal bIncludeInlineContent As Boolean = False) As DataTable
-        Dim dtFolders As DataTable = New DataTable("Folders")
+        Dim dtAttachments As DataTable = New DataTable("Folders")
 
-        dtFolders.Columns.Add("ContentType", GetType(String))
-        dtFolders.Columns.Add("ContentTypeName", GetType(String))
-        dtFolders.Columns.Add("ContentTransferEncoding", GetType(String))
-        dtFolders.Columns.Add("ContentDeposition", GetType(String))
-        dtFolders.Columns.Add("ContentDepositionFileName", GetType(String))
-        dtFolders.Columns.Add("ContentDepositionDisplayName", GetType(String))
-        dtFolders.Columns.Add("ContentID", GetType(String))
-        dtFolders.Columns.Add("ContentSize", GetType(String))
-        dtFolders.Columns.Add("ContentUID", GetType(String))
-        dtFolders.Columns.Add("ContentCount", GetType(String))
+        dtAttachments.Columns.Add("ContentType", GetType(String))
+        dtAttachments.Columns.Add("ContentTypeName", GetType(String))
+        dtAttachments.Columns.Add("ContentTransferEncoding", GetType(String))
+        dtAttachments.Columns.Add("ContentDeposition", GetType(String))
+        dtAttachments.Columns.Add("ContentDepositionFileName", GetType(String))
+        dtAttachments.Columns.Add("ContentDepositionDisplayName", GetType(String))
+        dtAttachments.Columns.Add("ContentID", GetType(String))
+        dtAttachments.Columns.Add("ContentSize", GetType(String))
+        dtAttachments.Columns.Add("ContentUID", GetType(String))
+        dtAttachments.Columns.Add("ContentCount", GetType(String))
 
 
         Dim iUnNamedAttachmentIndex As Integer = 0
@@ -1561,7 +1561,7 @@ Public Class MIMEMessage
 
             ' The message itself is checked first, so a single-part attachment message lists
             ' itself.
-            AddAttachmentBoundary(dtFolders, Me, iUnNamedAttachmentIndex, sAttachmentList, bTreatComplexTypesAsAttachments, bIncludeInlineContent)
+            AddAttachmentBoundary(dtAttachments, Me, iUnNamedAttachmentIndex, sAttachmentList, bTreatComplexTypesAsAttachments, bIncludeInlineContent)
             Dim oBoundary As MIMEBoundary
 
 
@@ -1569,14 +1569,14 @@ Public Class MIMEMessage
                 ' Parts without a charset take the message's charset; this changes the parts
                 ' themselves.
                 If String.IsNullOrEmpty(oBoundary.CharSet) Then oBoundary.CharSet = Me.CharSet
-                AddAttachmentBoundary(dtFolders, oBoundary, iUnNamedAttachmentIndex, sAttachmentList, bTreatComplexTypesAsAttachments, bIncludeInlineContent)
+                AddAttachmentBoundary(dtAttachments, oBoundary, iUnNamedAttachmentIndex, sAttachmentList, bTreatComplexTypesAsAttachments, bIncludeInlineContent)
             Next
 
         Catch ex As Exception
 
         End Try
 
-        Return dtFolders
+        Return dtAttachments
     End Function
 
 #Region " IDisposable Support "

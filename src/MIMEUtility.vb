@@ -121,8 +121,8 @@ Imports HtmlAgilityPack
     Public Shared Function ConvertEncodingToUTF8(ByVal Content As String, ByVal oEncoding As System.Text.Encoding) As String
 
         If Not String.IsNullOrEmpty(Content) Then
-            Dim ansiX As Byte() = oEncoding.GetBytes(Content)
-            Return System.Text.Encoding.UTF8.GetString(ansiX)
+            Dim arrData As Byte() = oEncoding.GetBytes(Content)
+            Return System.Text.Encoding.UTF8.GetString(arrData)
         End If
         Return ""
     End Function
@@ -149,9 +149,9 @@ Imports HtmlAgilityPack
             End Try
 
 
-            Dim ansiX As Byte() = System.Text.Encoding.Default.GetBytes(sContent)
-            Dim unicodeX As Byte() = System.Text.Encoding.Convert(oEncoding, System.Text.Encoding.UTF8, ansiX)
-            Return System.Text.Encoding.UTF8.GetString(unicodeX)
+            Dim arrData As Byte() = System.Text.Encoding.Default.GetBytes(sContent)
+            Dim arrUTF8 As Byte() = System.Text.Encoding.Convert(oEncoding, System.Text.Encoding.UTF8, arrData)
+            Return System.Text.Encoding.UTF8.GetString(arrUTF8)
         Catch e As Exception
             Return sContent
         End Try
@@ -160,22 +160,22 @@ Imports HtmlAgilityPack
 
     Public Shared Function GetSubjectFromMessage(ByVal sRFC822 As String) As String
         Dim iEndOfHeader As Integer = 0
-        Dim sEndOfHeader As String = 0
+        Dim sHeaderBlock As String = ""
         Dim iStartOfSubject As Integer = 0
         Dim sSubject As String = ""
         '// Try and isolate the message header
         '// A line break is put before the header so that a Subject on its first line is found too
         iEndOfHeader = sRFC822.IndexOf(ControlChars.CrLf & ControlChars.CrLf)
         If iEndOfHeader > 0 Then
-            sEndOfHeader = ControlChars.CrLf & sRFC822.Substring(0, iEndOfHeader) & ControlChars.CrLf
+            sHeaderBlock = ControlChars.CrLf & sRFC822.Substring(0, iEndOfHeader) & ControlChars.CrLf
         Else
             ' can't isolate header so just take whole buffer (shouldn't happen anyway)
-            sEndOfHeader = ControlChars.CrLf & sRFC822 & ControlChars.CrLf
+            sHeaderBlock = ControlChars.CrLf & sRFC822 & ControlChars.CrLf
         End If
-        iStartOfSubject = sEndOfHeader.IndexOf(ControlChars.CrLf & "subject:", StringComparison.InvariantCultureIgnoreCase)
+        iStartOfSubject = sHeaderBlock.IndexOf(ControlChars.CrLf & "subject:", StringComparison.InvariantCultureIgnoreCase)
         If iStartOfSubject >= 0 Then
             iStartOfSubject += 10
-            sSubject = sEndOfHeader.Substring(iStartOfSubject, sEndOfHeader.IndexOf(ControlChars.CrLf, iStartOfSubject) - iStartOfSubject).Trim()
+            sSubject = sHeaderBlock.Substring(iStartOfSubject, sHeaderBlock.IndexOf(ControlChars.CrLf, iStartOfSubject) - iStartOfSubject).Trim()
         End If
 
         Return sSubject

@@ -33,7 +33,7 @@ Imports PriraTo
     '----------------------------------------------------------------------------
     Public Function Resolve(ByVal sRecipientAddress As String) As Boolean
         Dim bResult As Boolean = True
-        Dim bNOdeRares As Boolean = False
+        Dim bQuotedOrEscaped As Boolean = False
         Try
             '//Should we try and use the .Net mailAddress code
             If Not String.IsNullOrEmpty(sRecipientAddress) AndAlso sRecipientAddress.Contains("@") Then
@@ -46,12 +46,12 @@ Imports PriraTo
                         Exit Try
                     Catch ex As Exception
                         '//There was a problem with the mailAddress componenet.
-                        bNOdeRares = sRecipientAddress.StartsWith("""") And sRecipientAddress.EndsWith("""")
+                        bQuotedOrEscaped = sRecipientAddress.StartsWith("""") And sRecipientAddress.EndsWith("""")
                         bResult = False
                     End Try
                 Else
                     '//MAs code doesnt allow escapes. We dont support them in other code.
-                    bNOdeRares = True
+                    bQuotedOrEscaped = True
                     bResult = False
                 End If
             Else
@@ -63,7 +63,7 @@ Imports PriraTo
 
         If bResult = False Then
             Try
-                bResult = bNOdeRares
+                bResult = bQuotedOrEscaped
                 EMailAddress = GetAddressPart(sRecipientAddress)
                 DisplayName = GetAddressAliasPart(sRecipientAddress)
                 If DisplayName = EMailAddress Then DisplayName = "" '// If DisplayName and address are the same, there is no DisplayName
